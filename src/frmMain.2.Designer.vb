@@ -1,0 +1,57 @@
+Partial Class frmMain
+    Inherits System.Windows.Forms.Form
+
+    Friend WithEvents btn_Выход As Button
+    Friend WithEvents TableLayoutPanel2 As TableLayoutPanel
+    Friend WithEvents TableLayoutPanel1 As TableLayoutPanel
+    Friend WithEvents Panel_1_ВыборСубЛесн As Panel
+    Friend WithEvents TableLayoutPanel3 As TableLayoutPanel
+    Friend WithEvents lbl_1_2_СубъектРФ As Label
+    Friend WithEvents btn_ОчиститьВсе As Button
+    Friend WithEvents lbl_LesnName As Label
+    Public WithEvents cmbox_СубъектРФ As ComboBox
+    Public WithEvents cmbox_Лесничество As ComboBox
+    Friend WithEvents btn_Подтвердить As Button
+    Friend WithEvents btn_Изменить As Button
+    Friend WithEvents lbl_Panel_1_Caption As Label
+    Friend WithEvents lbl_Remark As Label
+    Friend WithEvents TableLayoutPanel7 As TableLayoutPanel
+    Friend WithEvents Panel_7_Перессылка As Panel
+    Friend WithEvents TableLayoutPanel11 As TableLayoutPanel
+    Friend WithEvents btn_Пересылка As Button
+    Friend WithEvents Label11 As Label
+    Friend WithEvents Label6 As Label
+    Friend WithEvents TableLayoutPanel4 As TableLayoutPanel
+    Friend WithEvents Panel_2_ВыборБДОИП24 As Panel
+    Friend WithEvents TableLayoutPanel10 As TableLayoutPanel
+    Friend WithEvents Label7 As Label
+    Friend WithEvents btn_Ввод As Button
+    Friend WithEvents Panel_3_ВыборПериодОтчета As Panel
+    Friend WithEvents TableLayoutPanel9 As TableLayoutPanel
+    Friend WithEvents btn_Экспорт As Button
+    Friend WithEvents lbl_Form As Label
+    Friend WithEvents Label13 As Label
+    Friend WithEvents lbl_InfoTech As Label
+    Friend WithEvents lbl_НазваниеПрограммы As Label
+    Friend WithEvents lbl_ПояснениеКЗаголовку As Label
+    Friend WithEvents TableLayoutPanel8 As TableLayoutPanel
+    Friend WithEvents Label5 As Label
+    Friend WithEvents cmbox_ПериодОтчета As ComboBox
+    Friend WithEvents lbl_Приказ As Label
+    Friend WithEvents lbl_ПолноеНазвание As Label
+    Friend WithEvents Panel_8_ОбновитьСловари As Panel
+    Friend WithEvents TableLayoutPanel6 As TableLayoutPanel
+    Friend WithEvents Label1 As Label
+    Friend WithEvents btn_ОбновитьСловари As Button
+    Friend WithEvents Panel_1_Импортировать As Panel
+    Friend WithEvents TableLayoutPanel5 As TableLayoutPanel
+    Friend WithEvents lbl_Msg_Imp As Label
+    Friend WithEvents btn_Импорт As Button
+    Friend WithEvents Label14 As Label
+    Friend WithEvents Button2 As Button
+    Friend WithEvents Button3 As Button
+    Friend WithEvents Button1 As Button
+    Friend WithEvents btn_Контроль As Button
+    Friend WithEvents btn_ИмпортPPP As Button
+    Friend WithEvents btn_Ввод_суб As Button
+End Class
