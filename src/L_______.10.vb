@@ -124,7 +124,7 @@ Partial Module L_Отчёты
             L_program.Кресты(myWS, 31, 35, 13, 13)
 
             '=== Сохранение файла в папку 'Выходные_документы' ===================================================================================================================================
-            MyYear = Year(Now) & "_" & Month(Now) & "_" & Day(Now)
+            MyYear = Year(Now) & "_" & Month(Now) & "_" & DateAndTime.Day(Now)
             ' Date parts are not zero-padded, so month 3 and day 5 give the folder suffix _3_5.
             MyPath = Directory.GetCurrentDirectory + "\Выходные_документы\" & MyYear & "\13-ГЛР_" & "_" & Trim(Кавычки(cmdText)) & "_" & frmMain.cmbox_ПериодОтчета.Text & ".xls"
 

@@ -194,7 +194,7 @@ Partial Module L_Отчёты
 
                     ' Month and day are not zero-padded. The path in the final message is built
                     ' the same way and must stay in step.
-                    StrDir = Year(Now) & "_" & Month(Now) & "_" & Day(Now)
+                    StrDir = Year(Now) & "_" & Month(Now) & "_" & DateAndTime.Day(Now)
                     strName2 = System.IO.Directory.GetCurrentDirectory() & "\Выходные_документы\" & StrDir & "\13-ГЛР_" & Кавычки(myLes) & "_" & _
                     frmMain.cmbox_ПериодОтчета.Text & ".xls"
 
@@ -269,7 +269,7 @@ Partial Module L_Отчёты
 
 
 
-                StrDir = Year(Now) & "_" & Month(Now) & "_" & Day(Now)
+                StrDir = Year(Now) & "_" & Month(Now) & "_" & DateAndTime.Day(Now)
                 strName2 = System.IO.Directory.GetCurrentDirectory() & "\Выходные_документы\" & StrDir & "\13-ГЛР_" & Trim(Кавычки(myLes)) & "_" & frmMain.cmbox_ПериодОтчета.Text & ".xls"
                 If Dir(strName2) <> "" Then Kill(strName2)
                 myWB.SaveAs(Filename:=strName2)
@@ -288,7 +288,7 @@ Partial Module L_Отчёты
             Call KillEXCEL_V(True)
             myConnBD.Close()
 
-            MsgBox("Файлы сохранены в папку " & System.IO.Directory.GetCurrentDirectory() & "\Выходные_документы\" & Year(Now) & "_" & Month(Now) & "_" & Day(Now))
+            MsgBox("Файлы сохранены в папку " & System.IO.Directory.GetCurrentDirectory() & "\Выходные_документы\" & Year(Now) & "_" & Month(Now) & "_" & DateAndTime.Day(Now))
 
         Catch ex As Exception
             ' On any error the connection is closed and the message is shown. Execution does not

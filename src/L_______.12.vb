@@ -110,7 +110,7 @@ Partial Module L_Отчёты
 
                     ' Month and day have no leading zero. The folder message at the end builds the
                     ' same name, so the two must stay alike.
-                    Dim myDate As String = Year(Now) & "_" & Month(Now) & "_" & Day(Now)
+                    Dim myDate As String = Year(Now) & "_" & Month(Now) & "_" & DateAndTime.Day(Now)
                     Dim FNameSave As Object = Directory.GetCurrentDirectory() & "\" & "Выходные_документы" & "\" &
                     myDate & "\" & "12-ГЛР_" & Кавычки(KT) & "_" & _
                     frmMain.cmbox_ПериодОтчета.Text & ".xls"
@@ -166,7 +166,7 @@ Partial Module L_Отчёты
                 L_program.Кресты(myWS, 43, 43, 3, 6)
                 L_program.Кресты(myWS, 43, 43, 8, 10)
 
-                Dim myDate As String = Year(Now) & "_" & Month(Now) & "_" & Day(Now)
+                Dim myDate As String = Year(Now) & "_" & Month(Now) & "_" & DateAndTime.Day(Now)
                 Dim FNameSave As String = Directory.GetCurrentDirectory() & "\" & "Выходные_документы" & "\" &
                 myDate & "\" & "12-ГЛР_" & Trim(Кавычки(KT)) & "_" & _
                 frmMain.cmbox_ПериодОтчета.Text & ".xls"
@@ -187,7 +187,7 @@ Partial Module L_Отчёты
             conn.Close()
             MsgBox("Файлы сохранены в папку " & Directory.GetCurrentDirectory() & "\" & _
                    "Выходные_документы" & "\" & _
-                    Year(Now) & "_" & Month(Now) & "_" & Day(Now))
+                    Year(Now) & "_" & Month(Now) & "_" & DateAndTime.Day(Now))
 
         Catch ex As Exception
             conn.Close()

@@ -171,7 +171,7 @@ Partial Module L_Отчёты
                     Кресты(myWS, 44, 44, 7, 9)
 
                     'Сохраняем рабочую книгу в документах и закрываем
-                    Dim myNewPrjN = (Year(Date.Now) & "_" & Month(Date.Now) & "_" & Day(Date.Now))
+                    Dim myNewPrjN = (Year(Date.Now) & "_" & Month(Date.Now) & "_" & DateAndTime.Day(Date.Now))
                     ' Month and day are not zero-padded, so single digits give one-character parts
                     ' of the folder name.
                     Dim myNewFile = Directory.GetCurrentDirectory & "\Выходные_документы\" & myNewPrjN & "\" & "ФГИС_" & "12-ГЛР_" & Кавычки(myLesnName) & "_" & frmMain.cmbox_ПериодОтчета.Text & ".xlsx"
@@ -231,7 +231,7 @@ Partial Module L_Отчёты
                 Кресты(myWS, 44, 44, 2, 5)
                 Кресты(myWS, 44, 44, 7, 9)
 
-                Dim myNewPrjN = (Year(Date.Now) & "_" & Month(Date.Now) & "_" & Day(Date.Now))
+                Dim myNewPrjN = (Year(Date.Now) & "_" & Month(Date.Now) & "_" & DateAndTime.Day(Date.Now))
                 ' Unlike the region loop, the district name is trimmed here, so the same district
                 ' can get a different file name in the two modes.
                 Dim myNewFile As String = Directory.GetCurrentDirectory & "\Выходные_документы\" & myNewPrjN & "\" & "ФГИС_" & "12-ГЛР_" & Trim(Кавычки(myLesnName)) & "_" & frmMain.cmbox_ПериодОтчета.Text & ".xlsx"

@@ -134,7 +134,7 @@ Partial Module L_Отчёты
 
 
                     ' Parts are not zero-padded: month 3, day 5 gives a folder ending in _3_5.
-                    Dim myDATE As String = Year(Now) & "_" & Month(Now) & "_" & Day(Now)
+                    Dim myDATE As String = Year(Now) & "_" & Month(Now) & "_" & DateAndTime.Day(Now)
 
                     Dim myFilename As Object
                     ' The name is built from the forestry name and the report period. A
@@ -216,7 +216,7 @@ Partial Module L_Отчёты
                 '  проверки крестами
                 Call L_program.Кресты(myWS, 46, 49, 4, 25)
 
-                Dim myDATE As String = Year(Now) & "_" & Month(Now) & "_" & Day(Now)
+                Dim myDATE As String = Year(Now) & "_" & Month(Now) & "_" & DateAndTime.Day(Now)
 
 
                 Dim myFilename As String

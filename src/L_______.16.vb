@@ -169,7 +169,7 @@ Partial Module L_Отчёты
 
                     ' Month and day are not zero-padded, so month 3, day 7 give "_3_7". The
                     ' message at 286 rebuilds the same folder name from Now() again.
-                    Dim myDate As String = Year(Now()) & "_" & Month(Now()) & "_" & Day(Now())
+                    Dim myDate As String = Year(Now()) & "_" & Month(Now()) & "_" & DateAndTime.Day(Now())
                     ' The name uses the first 30 characters of the forestry name passed through
                     ' Кавычки, plus the period text. The same forestry and period on the same day
                     ' overwrite the earlier file.
@@ -289,7 +289,7 @@ Partial Module L_Отчёты
 
                 myWS.PROTECT()
 
-                Dim myDate As String = Year(Now()) & "_" & Month(Now()) & "_" & Day(Now())
+                Dim myDate As String = Year(Now()) & "_" & Month(Now()) & "_" & DateAndTime.Day(Now())
 
                 myFileName = System.IO.Directory.GetCurrentDirectory() + "\Выходные_документы\" + myDate + "\17-ГЛР_" & Кавычки(Left(myLesn_Name, 30)) & "_" & frmMain.cmbox_ПериодОтчета.Text & ".xls"
 
@@ -311,7 +311,7 @@ Partial Module L_Отчёты
             Call KillEXCEL_V(True)
 
             strConn.Close()
-            MsgBox("Файлы сохранены в папку " + System.IO.Directory.GetCurrentDirectory() + "\Выходные_документы\" & Year(Now()) & "_" & Month(Now()) & "_" & Day(Now()))
+            MsgBox("Файлы сохранены в папку " + System.IO.Directory.GetCurrentDirectory() + "\Выходные_документы\" & Year(Now()) & "_" & Month(Now()) & "_" & DateAndTime.Day(Now()))
         Catch ex As Exception
             strConn.Close()
             MsgBox(ex.Message)

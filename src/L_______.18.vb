@@ -119,7 +119,7 @@ Partial Module L_Отчёты
             Dim strДатаВремя As String
             ' Month and day are not zero-padded, so a one-digit month gives a one-digit folder
             ' part.
-            strДатаВремя = Year(Now) & "_" & Month(Now) & "_" & Day(Now)
+            strДатаВремя = Year(Now) & "_" & Month(Now) & "_" & DateAndTime.Day(Now)
 
             Dim file As Object
 

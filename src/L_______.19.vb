@@ -138,7 +138,7 @@ Partial Module L_Отчёты
             myWS.PROTECT
             ' Date parts are not zero-padded, so month 3 and day 7 give "_3_7" rather than
             ' "_03_07".
-            Dim myDateReport As String = Year(Now()) & "_" & Month(Now()) & "_" & Day(Now())
+            Dim myDateReport As String = Year(Now()) & "_" & Month(Now()) & "_" & DateAndTime.Day(Now())
 
             ' The region name is cut to 30 characters, and the ООПТ_МО_Или_Нет prefix is added
             ' only when it is not empty.

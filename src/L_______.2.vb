@@ -45,7 +45,7 @@ Partial Module L_Отчёты
       myLesn = Replace(myLesn, "'", "''")
       ' Month and day are not zero-padded, so single-digit values give one-digit parts in the
       ' folder name.
-      Dim myPExcel As String = Year(Now) & "_" & Month(Now) & "_" & Day(Now)
+      Dim myPExcel As String = Year(Now) & "_" & Month(Now) & "_" & DateAndTime.Day(Now)
       Dim myApplXL = CreateObject("Excel.Application")  ' открыл ексель
       mySQL = "SELECT Словарь_СубъектовРФ.НаименованиеСубъектаРФ" & _
               " FROM Словарь_СубъектовРФ " & _
@@ -481,7 +481,7 @@ Partial Module L_Отчёты
 
       ' The folder name is built again from Now, in the same format as myPExcel.
       MsgBox("Файлы сохранены в папку " & Directory.GetCurrentDirectory() _
-             & "\Выходные_документы\" & Year(Now) & "_" & Month(Now) & "_" & Day(Now))
+             & "\Выходные_документы\" & Year(Now) & "_" & Month(Now) & "_" & DateAndTime.Day(Now))
 
 
     Catch ex As Exception

@@ -142,7 +142,7 @@ Partial Module L_Отчёты
 
                     ' Month and day are not zero-padded. The folder in the final message is built
                     ' the same way, and both names must stay equal.
-                    myDate = Year(Now) & "_" & Month(Now) & "_" & (Day(Now))
+                    myDate = Year(Now) & "_" & Month(Now) & "_" & (DateAndTime.Day(Now))
 
                     myWS.PROTECT()
 
@@ -231,7 +231,7 @@ Partial Module L_Отчёты
 
                 CFRXLOut(myWS, dbSql, 19, 4)
 
-                myDate = Year(Now) & "_" & Month(Now) & "_" & (Day(Now))
+                myDate = Year(Now) & "_" & Month(Now) & "_" & (DateAndTime.Day(Now))
 
 
                 Dim X As Object = (Directory.GetCurrentDirectory() & "\Выходные_документы\" & myDate & "\16_ГЛР_" & IIf(ООПТ_МО_Или_Нет = "", "", ООПТ_МО_Или_Нет & "_") & Left(Кавычки(div2), 30) & "_" & frmMain.cmbox_ПериодОтчета.Text & ".xls")
@@ -253,7 +253,7 @@ Partial Module L_Отчёты
 
 
             ' This folder name must match the one built into myDate for the saved files.
-            MsgBox("Файлы сохранены в папку " & Directory.GetCurrentDirectory() & "\Выходные_документы\" & Year(Now) & "_" & Month(Now) & "_" & (Day(Now)))
+            MsgBox("Файлы сохранены в папку " & Directory.GetCurrentDirectory() & "\Выходные_документы\" & Year(Now) & "_" & Month(Now) & "_" & (DateAndTime.Day(Now)))
         Catch MyError As Exception
             conn.Close()
 

@@ -163,7 +163,7 @@ Partial Module L_Отчёты
 
                     ' Month and day are not zero-padded. The folder names therefore do not sort
                     ' chronologically as text.
-                    Dim myDate As String = Year(Now) & "_" & Month(Now) & "_" & Day(Now)
+                    Dim myDate As String = Year(Now) & "_" & Month(Now) & "_" & DateAndTime.Day(Now)
                     myDocName = IO.Directory.GetCurrentDirectory + "\Выходные_документы\" & myDate & "\4_ГЛР_" & mySub & "_" & rdr.Item(0) & "_" & frmMain.cmbox_ПериодОтчета.Text & ".xls"
 
                     ' Paths over 255 characters are not saved. A message is shown, and the loop
@@ -280,7 +280,7 @@ Partial Module L_Отчёты
                 Call CFRXLOut(myWS, sSQL, 19, 3)
 
 
-                Dim myDate As String = Year(Now) & "_" & Month(Now) & "_" & Day(Now)
+                Dim myDate As String = Year(Now) & "_" & Month(Now) & "_" & DateAndTime.Day(Now)
                 Dim myDocName As String = IO.Directory.GetCurrentDirectory + "\Выходные_документы\" & myDate & "\4_ГЛР_" & mySub & "_" & myLesn & "_" & frmMain.cmbox_ПериодОтчета.Text & ".xls"
 
                 If Dir(myDocName) <> "" Then
@@ -296,7 +296,7 @@ Partial Module L_Отчёты
             appEXL = Nothing
             Call KillEXCEL_V(True)
             myConnection.Close()
-            MsgBox("Файлы сохранены в папку " & IO.Directory.GetCurrentDirectory + "\Выходные_документы\" & Year(Now) & "_" & Month(Now) & "_" & Day(Now))
+            MsgBox("Файлы сохранены в папку " & IO.Directory.GetCurrentDirectory + "\Выходные_документы\" & Year(Now) & "_" & Month(Now) & "_" & DateAndTime.Day(Now))
         Catch ex As Exception
             ' Any failure ends the whole run. Districts already saved stay on disk, and the rest
             ' are not produced.

@@ -148,7 +148,7 @@ Partial Module L_Отчёты
                     myWS.PROTECT()
                     Dim KataLF As String
                     ' Month and day are not zero-padded in the folder name.
-                    KataLF = Year(Now) & "_" & Month(Now) & "_" & Day(Now)
+                    KataLF = Year(Now) & "_" & Month(Now) & "_" & DateAndTime.Day(Now)
                     Dim svFN
                     ' The file name is "9-ГЛР_", then the optional ООПТ_МО_Или_Нет prefix, then
                     ' the first 30 characters of the district name passed through Кавычки, then
@@ -264,7 +264,7 @@ Partial Module L_Отчёты
 
                 myWS.PROTECT()
                 Dim KataLF As String
-                KataLF = Year(Now) & "_" & Month(Now) & "_" & Day(Now)
+                KataLF = Year(Now) & "_" & Month(Now) & "_" & DateAndTime.Day(Now)
                 Dim svFN
                 svFN = Directory.GetCurrentDirectory & "\" & "Выходные_документы" & "\" & KataLF & "\" & "9-ГЛР_" _
                 & IIf(ООПТ_МО_Или_Нет = "", "", ООПТ_МО_Или_Нет & "_") & Кавычки(Left(Lesn_1, 30)) & "_" & _
@@ -282,7 +282,7 @@ Partial Module L_Отчёты
             KillEXCEL_V(True)
             cn.Close()
             MsgBox("Файлы сохранены в папку " & Directory.GetCurrentDirectory & "\" & "Выходные_документы" & "\" _
-            & Year(Now) & "_" & Month(Now) & "_" & Day(Now))
+            & Year(Now) & "_" & Month(Now) & "_" & DateAndTime.Day(Now))
         Catch ex As Exception
             cn.Close()
             MsgBox(ex.Message)

@@ -212,7 +212,7 @@ Partial Module L_Отчёты
 
             '===========================================================
             '=== Сохранение Выходного документа
-            Dim mCur_ДатаВремя2 As String = Year(Now()) & "_" & Month(Now()) & "_" & Day(Now)
+            Dim mCur_ДатаВремя2 As String = Year(Now()) & "_" & Month(Now()) & "_" & DateAndTime.Day(Now)
             ' The dated folder uses month and day without leading zeros.
             mStr_ПалкаДокумента = IO.Directory.GetCurrentDirectory & "\Выходные_документы\" & mCur_ДатаВремя2 & "\" & "14_ГЛР" & "_" & mySub & "_00_" & frmMain.cmbox_ПериодОтчета.Text & ".xls"
             If Len(mStr_ПалкаДокумента) > 255 Then   'проверка длины пути файла

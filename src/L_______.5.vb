@@ -93,7 +93,7 @@ Partial Module L_Отчёты
 
 
             ' Month and day are not zero-padded.
-            Dim strFileDatePath As String = Year(Now) & "_" & Month(Now) & "_" & Day(Now)
+            Dim strFileDatePath As String = Year(Now) & "_" & Month(Now) & "_" & DateAndTime.Day(Now)
             ' The region name is truncated to 30 characters after Кавычки. A non-empty
             ' ООПТ_МО_Или_Нет adds a prefix to the file name.
             Dim newExcelFile As Object = IO.Directory.GetCurrentDirectory & "\Выходные_документы\" & strFileDatePath + "\15_ГЛР_" & IIf(ООПТ_МО_Или_Нет = "", "", ООПТ_МО_Или_Нет & "_") & "00_неокругл_" & Left(Кавычки(НаименованиеСубъектаРФ), 30) & "_" & frmMain.cmbox_ПериодОтчета.Text & ".xls"
@@ -206,7 +206,7 @@ Partial Module L_Отчёты
 
             Dim newExcelFile As Object
 
-            Dim strFileDatePath As String = Year(Now) & "_" & Month(Now) & "_" & Day(Now)
+            Dim strFileDatePath As String = Year(Now) & "_" & Month(Now) & "_" & DateAndTime.Day(Now)
 
             newExcelFile = IO.Directory.GetCurrentDirectory & "\Выходные_документы\" & strFileDatePath + "\15_ГЛР_" & IIf(ООПТ_МО_Или_Нет = "", "", ООПТ_МО_Или_Нет & "_") & "00_на подпись_" & Left(Кавычки(НаименованиеСубъектаРФ), 30) & "_" & frmMain.cmbox_ПериодОтчета.Text & ".xls"
             If Len(newExcelFile) > 255 Then

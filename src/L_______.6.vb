@@ -107,7 +107,7 @@ Partial Module L_Отчёты
             Call Кресты(myWS, 30, 34, 4, 18)
 
             ' Month and day are not zero-padded.
-            Dim folderForSave As String = Year(Now()) & "_" & Month(Now()) & "_" & Day(Now())
+            Dim folderForSave As String = Year(Now()) & "_" & Month(Now()) & "_" & DateAndTime.Day(Now())
             Dim namePath As String = System.IO.Directory.GetCurrentDirectory & "\Выходные_документы\" & folderForSave & "\8_ГЛР_" & mySub & "_00_" & frmMain.cmbox_ПериодОтчета.Text & ".xls"
 
             ' When the path is too long nothing is saved, but the workbook is still closed and
@@ -289,7 +289,7 @@ Partial Module L_Отчёты
             Call CFRXLOut(myWS, strSQL, intCount, 1)
             Call СтрокаЖирно(myWS, intCount, 1, 11)
 
-            Dim folderForSave As String = Year(Now()) & "_" & Month(Now()) & "_" & Day(Now())
+            Dim folderForSave As String = Year(Now()) & "_" & Month(Now()) & "_" & DateAndTime.Day(Now())
             Dim namePath As String = System.IO.Directory.GetCurrentDirectory & "\Выходные_документы\" & folderForSave & "\4_ГЛР_приказ_" & mySub & "_00_" & frmMain.cmbox_ПериодОтчета.Text & ".xls"
 
             If Len(namePath) > 255 Then

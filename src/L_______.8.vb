@@ -173,7 +173,7 @@ Partial Module L_Отчёты
                 in_Row = in_Row + 32
             End While
             ' Month and day are not zero-padded in the folder name.
-            Dim dateLocal As String = Year(Now()) & "_" & Month(Now) & "_" & Day(Now)
+            Dim dateLocal As String = Year(Now()) & "_" & Month(Now) & "_" & DateAndTime.Day(Now)
             Dim myFName As Object = System.IO.Directory.GetCurrentDirectory & "\Выходные_документы\" & dateLocal & "\1-ГЛР__" & Кавычки(strНаименованиеСубъекта) & "_лесн_" & frmMain.cmbox_ПериодОтчета.Text & ".xls"
 
             ' The old file is deleted first so that SaveAs does not stop on an overwrite prompt.

@@ -183,7 +183,7 @@ Partial Module L_Отчёты
 
 
             'Сохраняем полученный файл в папке результатов
-            Dim sD As String = Year(Now) & "_" & Month(Now) & "_" & Day(Now)
+            Dim sD As String = Year(Now) & "_" & Month(Now) & "_" & DateAndTime.Day(Now)
 
             Dim sFileResult
             sFileResult = System.IO.Directory.GetCurrentDirectory() + "\Выходные_документы\" + sD + "\12-ГЛР__" + Кавычки(НС) + "_лесн_" + _0_ГЛР_DORRERA_24.frmMain.cmbox_ПериодОтчета.Text + ".xls"

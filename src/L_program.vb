@@ -206,7 +206,7 @@ Module L_program
         End If
 
         ' Month and day are not zero-padded, so single-digit parts give names with one digit.
-        Dim NamePath As String = CStr(Year(Now())) + "_" + CStr(Month(Now())) + "_" + CStr(Day(Now()))
+        Dim NamePath As String = CStr(Year(Now())) + "_" + CStr(Month(Now())) + "_" + CStr(DateAndTime.Day(Now()))
         SaveAs = Dir(currentPath + "\Выходные_документы\" + NamePath, vbDirectory) 'Проверяем, существует ли уже текущая папка с таким названием
         If SaveAs = vbNullString Then
             MkDir(currentPath + "\Выходные_документы\" + NamePath)
@@ -222,7 +222,7 @@ Module L_program
         ' The dated main folder is created before the subfolder is checked.
         L_СозданиеПапки()
         Dim SaveAs As String
-        Dim currentPath As String = IO.Directory.GetCurrentDirectory() + CStr(Year(Now())) + "_" + CStr(Month(Now())) + "_" + CStr(Day(Now()))
+        Dim currentPath As String = IO.Directory.GetCurrentDirectory() + CStr(Year(Now())) + "_" + CStr(Month(Now())) + "_" + CStr(DateAndTime.Day(Now()))
         SaveAs = Dir(currentPath + "\" + nameFolder, vbDirectory) 'Проверяем, существует ли уже текущая папка с таким названием
         If SaveAs <> vbNullString Then
         Else

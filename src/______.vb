@@ -180,7 +180,7 @@ Partial Module L_Отчёты
                     Кресты(myWS, 39, 39, 12, 12)
                     Кресты(myWS, 40, 52, 2, 10)
                     ' Month and day are not zero-padded, so month 3 day 5 gives "_3_5".
-                    Dim myday As String = Year(Now) & "_" & Month(Now) & "_" & Day(Now)
+                    Dim myday As String = Year(Now) & "_" & Month(Now) & "_" & DateAndTime.Day(Now)
                     ' The period text from the main form is part of the file name. Reports for
                     ' different periods on the same day therefore do not replace each other.
                     Dim myNumFile As Object = IO.Directory.GetCurrentDirectory & "\Выходные_документы\" & myday & "\ФГИС_13-ГЛР_" & Кавычки(myRegion) & "_" & frmMain.cmbox_ПериодОтчета.Text & ".xlsx"
@@ -249,7 +249,7 @@ Partial Module L_Отчёты
                 Кресты(myWS, 39, 39, 9, 9)
                 Кресты(myWS, 39, 39, 12, 12)
                 Кресты(myWS, 40, 52, 2, 10)
-                Dim myday As String = Year(Now) & "_" & Month(Now) & "_" & Day(Now)
+                Dim myday As String = Year(Now) & "_" & Month(Now) & "_" & DateAndTime.Day(Now)
                 Dim myNumFile As String = IO.Directory.GetCurrentDirectory & "\Выходные_документы\" & myday & "\ФГИС_13-ГЛР_" & Trim(Кавычки(myRegion)) & "_" & frmMain.cmbox_ПериодОтчета.Text & ".xlsx"
                 If Dir(myNumFile) <> "" Then
                     Kill(myNumFile)

@@ -149,7 +149,7 @@ Partial Module L_Отчёты
             End While
 
             ' Month and day are not zero-padded, so month 3 gives "_3_".
-            Dim Имя_папки_заказа As String = CStr(Year(Now)) & "_" & CStr(Month(Now)) & "_" & CStr(Day(Now))
+            Dim Имя_папки_заказа As String = CStr(Year(Now)) & "_" & CStr(Month(Now)) & "_" & CStr(DateAndTime.Day(Now))
             Dim path_save As String
             path_save = (IO.Directory.GetCurrentDirectory & "\" & "Выходные_документы\" & Имя_папки_заказа & "\13-ГЛР__") & Кавычки(Название_края_области) & "_лесн_"
             path_save = path_save & frmMain.cmbox_ПериодОтчета.Text & ".xls"

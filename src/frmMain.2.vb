@@ -93,12 +93,6 @@ Partial Public Class frmMain
 
     End Sub
 
-    Private Sub Button1_Click(ByVal sender As System.Object, ByVal e As System.EventArgs)
-        Me.Cursor = Cursors.WaitCursor
-        Взять6ОИП(cmbox_СубъектРФ.SelectedValue.ToString, IIf(cmbox_Лесничество.Text = "(Все)", "*", cmbox_Лесничество.SelectedValue.ToString))
-        Me.Cursor = Cursors.Default
-    End Sub
-
     Private Sub btn_Импорт_Click_1(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles btn_Импорт.Click
         Me.Cursor = Cursors.WaitCursor
         ' isSub is cleared before the import.

@@ -172,16 +172,6 @@ Partial Public Class frmMain
         End If
     End Sub
 
-    Private Sub btn_ВзятьБВОИП24_Click(sender As Object, e As EventArgs)
-        Me.Cursor = Cursors.WaitCursor
-
-        Взять6ОИП(Me.cmbox_СубъектРФ.SelectedValue.ToString, _
-                                    IIf(Me.cmbox_Лесничество.Text = "(Все)", _
-                                    "*", Me.cmbox_Лесничество.SelectedValue.ToString))
-
-        Me.Cursor = Cursors.Default
-    End Sub
-
 
     Private Sub cmbox_ПериодОтчета_SelectionChangeCommitted(sender As Object, e As EventArgs) Handles cmbox_ПериодОтчета.SelectionChangeCommitted
         ВводПериодОтчета(Me.cmbox_ПериодОтчета.SelectedValue.ToString)
