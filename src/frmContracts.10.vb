@@ -103,7 +103,7 @@ Partial Public Class frmContracts
 
                 '__проверяем: строка 10 формы 1.13 должна быть РАВНа (сумме строк 11+12+13+14+15+16)
                 Dim nameLesnich As Object = (From r_ In ds.Tables("Словарь_Лесничеств_БезВсе")
-                                   Where r_.Field(Of String)("КодСубъектаРФ") = colHeadName And r_.Field(Of String)("ОКАТО") = colHeadOKATO
+                                   Where r_.Field(Of String)("КодСубъектаРФ") = colHeadName And r_.Field(Of String)("КодЛесничества") = colHeadOKATO
                                    Select r_.Field(Of String)("НаименованиеЛесничества")).ToList()(0)
 
                 If val10 <> val11__16 Then
@@ -199,7 +199,7 @@ Partial Public Class frmContracts
 
                 '__проверяем: графа 'проведено ЛВ мероприятий' должна быть БОЛЬШЕ ИЛИ РАВНа (сумме граф 'лес. насаждения', 'несомкнувшиеся всего' и 'списано')
                 Dim nameLesnich As Object = (From r_ In ds.Tables("Словарь_Лесничеств_БезВсе")
-                                   Where r_.Field(Of String)("КодСубъектаРФ") = colHeadName And r_.Field(Of String)("ОКАТО") = colHeadOKATO
+                                   Where r_.Field(Of String)("КодСубъектаРФ") = colHeadName And r_.Field(Of String)("КодЛесничества") = colHeadOKATO
                                    Select r_.Field(Of String)("НаименованиеЛесничества")).ToList()(0)
 
                 If val20 < val21__24 Then
