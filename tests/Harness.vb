@@ -1,0 +1,77 @@
+Imports System.Reflection
+Imports _0_ГЛР_DORRERA_24
+
+''' <summary>
+''' Starts the program as its application framework does, on a fresh copy of the database the build
+''' made, and answers the program's message boxes from a WinForms timer.
+''' </summary>
+Public Module Harness
+    ''' <summary>Answers for the next message boxes, in order; when empty, Yes (or OK) is pressed.</summary>
+    Public ReadOnly Answers As New Queue(Of DialogResult)
+    ''' <summary>The text of every message box shown since Fresh.</summary>
+    Public ReadOnly Messages As New List(Of String)
+    Private WithEvents Answerer As New Timer With {.Interval = 30}
+
+    Public ReadOnly Property Dir As String
+        Get
+            Return Application.StartupPath
+        End Get
+    End Property
+
+    ''' <summary>A new database from the build, empty work folders and protocols.</summary>
+    Public Sub Fresh()
+        CloseMain()
+        File.Copy(Path.Combine(Dir, "clean", "БД_13_ГЛР_1.5.mdb"), Path.Combine(Dir, "БД_13_ГЛР_1.5.mdb"), True)
+        For Each folder In {"Загрузка", "АрхивыДляПересылки", "Выходные_документы"}
+            If Directory.Exists(Path.Combine(Dir, folder)) Then Directory.Delete(Path.Combine(Dir, folder), True)
+        Next
+        For Each txt In Directory.GetFiles(Dir, "Протокол*.txt")
+            File.Delete(txt)
+        Next
+        Directory.SetCurrentDirectory(Dir)
+        Answers.Clear()
+        Messages.Clear()
+        Answerer.Start()
+    End Sub
+
+    ''' <summary>The main form, created by the application's own OnCreateMainForm, shown and loaded.</summary>
+    Public Function StartMain() As frmMain
+        Dim app = Activator.CreateInstance(GetType(My.MyApplication), True)
+        GetType(My.MyApplication).GetMethod("OnCreateMainForm", BindingFlags.Instance Or BindingFlags.NonPublic).Invoke(app, Nothing)
+        Dim main As frmMain = GetType(My.MyApplication).GetProperty("MainForm", BindingFlags.Instance Or BindingFlags.NonPublic Or BindingFlags.Public).GetValue(app)
+        main.Show()
+        Application.DoEvents()
+        Return main
+    End Function
+
+    Public Sub CloseMain()
+        For Each f In Application.OpenForms.Cast(Of Form).ToArray()
+            f.Close()
+        Next
+        Application.DoEvents()
+    End Sub
+
+    ''' <summary>Runs a query on the working database and returns its first column as text.</summary>
+    Public Function Column(sql As String) As List(Of String)
+        Dim result As New List(Of String)
+        Using cn As New Mono.Data.Sqlite.SqliteConnection("Data Source=" & Path.Combine(Dir, "БД_13_ГЛР_1.5.mdb"))
+            cn.Open()
+            Using cmd As New Mono.Data.Sqlite.SqliteCommand(sql, cn), rd = cmd.ExecuteReader()
+                While rd.Read()
+                    result.Add(Convert.ToString(rd(0), Globalization.CultureInfo.InvariantCulture))
+                End While
+            End Using
+        End Using
+        Return result
+    End Function
+
+    Private Sub Answerer_Tick(sender As Object, e As EventArgs) Handles Answerer.Tick
+        Dim boxType = GetType(MessageBox).GetNestedType("MessageBoxForm", BindingFlags.NonPublic)
+        For Each box In Application.OpenForms.Cast(Of Form).Where(Function(f) f.GetType() Is boxType).ToArray()
+            Messages.Add(boxType.GetField("msgbox_text", BindingFlags.Instance Or BindingFlags.NonPublic).GetValue(box))
+            Dim buttons = box.Controls.OfType(Of Button).ToList()
+            Dim wanted = If(Answers.Count > 0, Answers.Dequeue(), If(buttons.Any(Function(b) b.DialogResult = DialogResult.Yes), DialogResult.Yes, DialogResult.OK))
+            buttons.First(Function(b) b.DialogResult = wanted).PerformClick()
+        Next
+    End Sub
+End Module
