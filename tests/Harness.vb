@@ -36,9 +36,10 @@ Public Module Harness
 
     ''' <summary>The main form, created by the application's own OnCreateMainForm, shown and loaded.</summary>
     Public Function StartMain() As frmMain
-        Dim app = Activator.CreateInstance(GetType(My.MyApplication), True)
-        GetType(My.MyApplication).GetMethod("OnCreateMainForm", BindingFlags.Instance Or BindingFlags.NonPublic).Invoke(app, Nothing)
-        Dim main As frmMain = GetType(My.MyApplication).GetProperty("MainForm", BindingFlags.Instance Or BindingFlags.NonPublic Or BindingFlags.Public).GetValue(app)
+        Dim appType = GetType(_0_ГЛР_DORRERA_24.My.MyApplication)
+        Dim app = Activator.CreateInstance(appType, True)
+        appType.GetMethod("OnCreateMainForm", BindingFlags.Instance Or BindingFlags.NonPublic).Invoke(app, Nothing)
+        Dim main As frmMain = appType.GetProperty("MainForm", BindingFlags.Instance Or BindingFlags.NonPublic Or BindingFlags.Public).GetValue(app)
         main.Show()
         Application.DoEvents()
         Return main
