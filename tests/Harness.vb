@@ -69,10 +69,14 @@ Public Module Harness
     Private Sub Answerer_Tick(sender As Object, e As EventArgs) Handles Answerer.Tick
         Dim boxType = GetType(MessageBox).GetNestedType("MessageBoxForm", BindingFlags.NonPublic)
         For Each box In Application.OpenForms.Cast(Of Form).Where(Function(f) f.GetType() Is boxType).ToArray()
-            Messages.Add(boxType.GetField("msgbox_text", BindingFlags.Instance Or BindingFlags.NonPublic).GetValue(box))
             Dim buttons = box.Controls.OfType(Of Button).ToList()
-            Dim wanted = If(Answers.Count > 0, Answers.Dequeue(), If(buttons.Any(Function(b) b.DialogResult = DialogResult.Yes), DialogResult.Yes, DialogResult.OK))
-            buttons.First(Function(b) b.DialogResult = wanted).PerformClick()
+            Dim wanted = If(Answers.Count > 0, Answers.Peek(), If(buttons.Any(Function(b) b.Text = "Yes"), DialogResult.Yes, DialogResult.OK))
+            ' Mono's message box buttons carry their answer in their text, not in DialogResult.
+            Dim button = buttons.FirstOrDefault(Function(b) b.Text = wanted.ToString())
+            If button Is Nothing Then Continue For
+            If Answers.Count > 0 Then Answers.Dequeue()
+            Messages.Add(boxType.GetField("msgbox_text", BindingFlags.Instance Or BindingFlags.NonPublic).GetValue(box))
+            button.PerformClick()
         Next
     End Sub
 End Module
