@@ -5,9 +5,9 @@ Partial Module mdlOption
 
     ''' <summary>
     ''' Writes the transport file for ИмпортБД of another workstation: a copy of the working base in
-    ''' АрхивыДляПересылки, named from the three combo texts. The copy keeps Версия as it is, holds
-    ''' one row in Вход (subject code, forestry code or "*") and only the chosen subject's (and
-    ''' forestry's) data rows.
+    ''' АрхивыДляПересылки, named from the three combo texts. The copy keeps Версия as it is and holds
+    ''' one row in Вход (subject code, forestry code or "*"). The caller has already removed the rows
+    ''' of other subjects (and forestries) with n_УдалитьЛишнее.
     ''' </summary>
     Public Sub СоздатьПересФайл(ByVal nameSub As String, ByVal nameLesn As String, ByVal period As String)
         Dim codeSub As String = frmMain.cmbox_СубъектРФ.SelectedValue.ToString()
@@ -28,28 +28,11 @@ Partial Module mdlOption
                 CMD.Parameters.AddWithValue("@codeSub", codeSub)
                 CMD.Parameters.AddWithValue("@codeLesn", codeLesn)
                 CMD.ExecuteNonQuery()
-
-                'оставляем данные только выбранного субъекта и лесничества
-                CMD.Parameters.Clear()
-                CMD.CommandText = String.Format("DELETE FROM Данные_{0}ГЛР WHERE КодСубъектаРФ<>?", номерГЛР_безООПТ) &
-                    IIf(codeLesn = "*", "", " OR КодЛесничества<>?")
-                CMD.Parameters.AddWithValue("@codeSub", codeSub)
-                If codeLesn <> "*" Then CMD.Parameters.AddWithValue("@codeLesn", codeLesn)
-                CMD.ExecuteNonQuery()
-
-                ' The subject table goes with a subject file only; ИмпортБД reads it when Вход holds "*".
-                If {"1", "12", "13"}.Contains(номерГЛР_безООПТ) Then
-                    CMD.Parameters.Clear()
-                    CMD.CommandText = String.Format("DELETE FROM Данные_{0}ГЛР_суб", номерГЛР_безООПТ) &
-                        IIf(codeLesn = "*", " WHERE КодСубъектаРФ<>?", "")
-                    If codeLesn = "*" Then CMD.Parameters.AddWithValue("@codeSub", codeSub)
-                    CMD.ExecuteNonQuery()
-                End If
             End Using
 
             MsgBox("Файл для пересылки сохранён:" & vbNewLine & nameFile, MsgBoxStyle.Information, "Пересылка")
         Catch ex As Exception
-            ' A half-made copy would carry the whole base, so it is not left in the folder.
+            ' A copy whose Вход was not rewritten is not left in the folder.
             If File.Exists(nameFile) Then File.Delete(nameFile)
             MsgBox("Ошибка при создании файла для пересылки: " & vbNewLine & ex.Message, MsgBoxStyle.Exclamation, "Ошибка")
         End Try
