@@ -1,0 +1,148 @@
+Imports System.Reflection
+Imports _0_ГЛР_DORRERA_24
+
+''' <summary>
+''' Transport files (btn_Пересылка, btn_Импорт) and the three "Открыть папку" buttons. What the program opens goes to
+''' a stand-in xdg-open put first in PATH, which writes the path it is given to a log.
+''' </summary>
+Public Class TransportTests
+    Private Shared ReadOnly OpenedLog As String = Path.Combine(Dir, "opened.txt")
+    Private Shared ReadOnly Saved As String = Path.Combine(Dir, "transport-saved")
+
+    Shared Sub New()
+        Dim bin = Path.Combine(Dir, "opener")
+        Directory.CreateDirectory(bin)
+        File.WriteAllText(Path.Combine(bin, "xdg-open"), "#!/bin/sh" & vbLf & "echo ""$1"" >> '" & OpenedLog & "'" & vbLf)
+        Shell("chmod +x """ & Path.Combine(bin, "xdg-open") & """", AppWinStyle.Hide, True)
+        Environment.SetEnvironmentVariable("PATH", bin & ":" & Environment.GetEnvironmentVariable("PATH"))
+    End Sub
+
+    ' Harness's answerer picks the button by its DialogResult, which Mono's message box leaves None (its buttons set the
+    ' form's result when clicked), so it throws inside the box. Here it is stopped and the button is pressed by its text.
+    Private Shared ReadOnly HarnessAnswerer As Timer = GetType(Harness).GetField("_Answerer", BindingFlags.NonPublic Or BindingFlags.Static).GetValue(Nothing)
+    Private Shared WithEvents Presser As New Timer With {.Interval = 30}
+
+    Private Shared Sub Presser_Tick(sender As Object, e As EventArgs) Handles Presser.Tick
+        Dim boxType = GetType(MessageBox).GetNestedType("MessageBoxForm", BindingFlags.NonPublic)
+        For Each box In Application.OpenForms.Cast(Of Form).Where(Function(f) f.GetType() Is boxType).ToArray()
+            Messages.Add(boxType.GetField("msgbox_text", BindingFlags.Instance Or BindingFlags.NonPublic).GetValue(box))
+            Dim buttons = box.Controls.OfType(Of Button)().ToList()
+            Dim wanted = If(Answers.Count > 0, Answers.Dequeue().ToString(), If(buttons.Any(Function(b) b.Text = "Yes"), "Yes", "OK"))
+            buttons.First(Function(b) b.Text = wanted).PerformClick()
+        Next
+    End Sub
+
+    ''' <summary>Fresh start confirmed as the subject and forestry ("*" for "(Все)").</summary>
+    Private Shared Function Workstation(subject As String, forestry As String) As frmMain
+        Fresh()
+        HarnessAnswerer.Stop()
+        Presser.Start()
+        If File.Exists(OpenedLog) Then File.Delete(OpenedLog)
+        Dim main = StartMain()
+        main.cmbox_СубъектРФ.SelectedValue = subject
+        main.cmbox_Лесничество.SelectedValue = forestry
+        main.btn_Подтвердить.PerformClick()
+        Return main
+    End Function
+
+    ''' <summary>One line of a forestry's form with its area in the first column, as the data entry saves it.</summary>
+    Private Shared Sub Seed(subject As String, forestry As String, culture As String, area As Double)
+        Using cn As New Mono.Data.Sqlite.SqliteConnection("Data Source=" & Path.Combine(Dir, "БД_13_ГЛР_1.5.mdb")), cmd = cn.CreateCommand()
+            cn.Open()
+            cmd.CommandText = "INSERT INTO Данные_13ГЛР (КодСубъектаРФ, КодЛесничества, КодЛесКультуры, ЛесНасажденияВсегоПО) VALUES (@s, @f, @c, @a)"
+            cmd.Parameters.AddWithValue("@s", subject)
+            cmd.Parameters.AddWithValue("@f", forestry)
+            cmd.Parameters.AddWithValue("@c", culture)
+            cmd.Parameters.AddWithValue("@a", area)
+            cmd.ExecuteNonQuery()
+        End Using
+    End Sub
+
+    ''' <summary>A forestry workstation with the area on lines 10 and 13 (none when 0) makes its transport file, kept aside from the next Fresh.</summary>
+    Private Shared Sub MakeFile(subject As String, forestry As String, area As Double)
+        Dim main = Workstation(subject, forestry)
+        If area <> 0 Then
+            Seed(subject, forestry, "100", area)
+            Seed(subject, forestry, "130", area)
+        End If
+        main.btn_Пересылка.PerformClick()
+        Dim made = Directory.GetFiles(Path.Combine(Dir, "АрхивыДляПересылки"), "*.mdb").Single()
+        Assert.Contains(Path.GetFileName(made), Messages.Last())
+        File.Copy(made, Path.Combine(Saved, Path.GetFileName(made)))
+    End Sub
+
+    ''' <summary>The workstation imports the kept files, put into its Загрузка.</summary>
+    Private Shared Sub ImportKept(main As frmMain)
+        For Each kept In Directory.GetFiles(Saved)
+            File.Copy(kept, Path.Combine(Dir, "Загрузка", Path.GetFileName(kept)))
+        Next
+        main.btn_Импорт.PerformClick()
+    End Sub
+
+    Private Shared Sub ClearSaved()
+        If Directory.Exists(Saved) Then Directory.Delete(Saved, True)
+        Directory.CreateDirectory(Saved)
+    End Sub
+
+    Private Shared Function Protocol() As String
+        Return File.ReadAllText(Path.Combine(Dir, "ПротоколЗагрузки.txt"), Text.Encoding.GetEncoding(1251))
+    End Function
+
+    ''' <summary>The paths given to the opener, once there are as many as expected (it runs beside the program).</summary>
+    Private Shared Function Opened(count As Integer) As String()
+        For i = 1 To 100
+            If File.Exists(OpenedLog) AndAlso File.ReadAllLines(OpenedLog).Length >= count Then Exit For
+            Threading.Thread.Sleep(50)
+        Next
+        Return File.ReadAllLines(OpenedLog)
+    End Function
+
+    <Fact>
+    Public Sub TwoForestryFilesMergeIntoTheSubject()
+        ClearSaved()
+        MakeFile("24", "2401", 1250.5)
+        MakeFile("24", "2402", 1000.25)
+        Dim subject = Workstation("24", "*")
+        Seed("24", "2401", "100", 999) ' forestry A's rows from an earlier import
+        ImportKept(subject)
+        Assert.Equal({"1250.5", "1250.5", "1000.25", "1000.25"}, Column("SELECT ЛесНасажденияВсегоПО FROM Данные_13ГЛР ORDER BY КодЛесничества, КодЛесКультуры"))
+        Assert.Equal({"2.251"}, Column("SELECT ЛесНасажденияВсегоПО FROM Данные_13ГЛР_суб WHERE КодСубъектаРФ = '24' AND КодЛесКультуры = '130'"))
+        Assert.Equal(2, Protocol().Split({"ИМПОРТИРОВАНО:  2 записей из 2"}, StringSplitOptions.None).Length - 1)
+        Assert.Equal({Dir & "/ПротоколЗагрузки.txt"}, Opened(1))
+    End Sub
+
+    <Fact>
+    Public Sub ControlErrorsMakeNoFileAndOpenTheProtocol()
+        Dim main = Workstation("24", "2401")
+        Seed("24", "2401", "130", 5) ' line 13 above its total, line 10
+        main.btn_Пересылка.PerformClick()
+        Assert.StartsWith("Исправьте ошибки", Messages.Last())
+        Assert.Empty(Directory.GetFiles(Path.Combine(Dir, "АрхивыДляПересылки")))
+        Assert.Equal({Dir & "/ПротоколКонтроля.txt"}, Opened(1))
+    End Sub
+
+    <Fact>
+    Public Sub ImportRefusesAnotherSubjectAFileWithoutDataAndAnEmptyFolder()
+        ClearSaved()
+        MakeFile("17", "1701", 300)
+        MakeFile("24", "2403", 0)
+        ImportKept(Workstation("24", "*"))
+        Assert.Contains("Загружаемый файл принадлежит другому субъекту.", Protocol())
+        Assert.Contains("Загружаемый файл не содержит информации по выбранной организации.", Protocol())
+        Assert.Empty(Column("SELECT * FROM Данные_13ГЛР"))
+
+        Workstation("24", "*").btn_Импорт.PerformClick()
+        Assert.Contains("В папке Загрузка нет БД для импорта.", Messages)
+    End Sub
+
+    <Fact>
+    Public Sub OpenFolderButtonsOpenTheirFoldersOrSayOneIsMissing()
+        Dim main = Workstation("24", "2401")
+        main.Button3.PerformClick()
+        Assert.Equal({Dir & "/АрхивыДляПересылки"}, Opened(1))
+        main.Button2.PerformClick()
+        Assert.Equal({Dir & "/АрхивыДляПересылки", Dir & "/Загрузка"}, Opened(2))
+        main.Button1.PerformClick()
+        Assert.Equal("Не существует папки " & Dir & "\Выходные_документы. Это не правильно!", Messages.Single())
+    End Sub
+End Class
