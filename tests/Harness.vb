@@ -11,6 +11,7 @@ Public Module Harness
     ''' <summary>The text of every message box shown since Fresh.</summary>
     Public ReadOnly Messages As New List(Of String)
     Private WithEvents Answerer As New Timer With {.Interval = 30}
+    Private ReadOnly OpenedLog As String = Path.Combine(Dir, "opened.txt")
 
     Public ReadOnly Property Dir As String
         Get
@@ -28,11 +29,32 @@ Public Module Harness
         For Each txt In Directory.GetFiles(Dir, "Протокол*.txt")
             File.Delete(txt)
         Next
+        If File.Exists(OpenedLog) Then File.Delete(OpenedLog)
         Directory.SetCurrentDirectory(Dir)
         Answers.Clear()
         Messages.Clear()
         Answerer.Start()
     End Sub
+
+    ''' <summary>
+    ''' What the program hands to the desktop's opener goes to a stand-in xdg-open, first in PATH, which logs the path.
+    ''' </summary>
+    Sub New()
+        Dim bin = Path.Combine(Dir, "opener")
+        Directory.CreateDirectory(bin)
+        File.WriteAllText(Path.Combine(bin, "xdg-open"), "#!/bin/sh" & vbLf & "echo ""$1"" >> '" & OpenedLog & "'" & vbLf)
+        Shell("chmod +x """ & Path.Combine(bin, "xdg-open") & """", AppWinStyle.Hide, True)
+        Environment.SetEnvironmentVariable("PATH", bin & ":" & Environment.GetEnvironmentVariable("PATH"))
+    End Sub
+
+    ''' <summary>The paths given to the opener, once there are as many as expected (it runs beside the program).</summary>
+    Public Function Opened(count As Integer) As String()
+        For i = 1 To 100
+            If File.Exists(OpenedLog) AndAlso File.ReadAllLines(OpenedLog).Length >= count Then Exit For
+            Threading.Thread.Sleep(50)
+        Next
+        Return If(File.Exists(OpenedLog), File.ReadAllLines(OpenedLog), {})
+    End Function
 
     ''' <summary>The main form, created by the application's own OnCreateMainForm, shown and loaded.</summary>
     Public Function StartMain() As frmMain
@@ -42,6 +64,16 @@ Public Module Harness
         Dim main As frmMain = appType.GetProperty("MainForm", BindingFlags.Instance Or BindingFlags.NonPublic Or BindingFlags.Public).GetValue(app)
         main.Show()
         Application.DoEvents()
+        Return main
+    End Function
+
+    ''' <summary>Fresh start confirmed as the subject and forestry ("*" for "(Все)").</summary>
+    Public Function Workstation(subject As String, forestry As String) As frmMain
+        Fresh()
+        Dim main = StartMain()
+        main.cmbox_СубъектРФ.SelectedValue = subject
+        main.cmbox_Лесничество.SelectedValue = forestry
+        main.btn_Подтвердить.PerformClick()
         Return main
     End Function
 

@@ -2,14 +2,6 @@ Imports System.Reflection
 Imports _0_ГЛР_DORRERA_24
 
 Public Class MainWindowTests
-    Private Shared Function Confirm(subject As String, forestry As String) As frmMain
-        Dim main = StartMain()
-        main.cmbox_СубъектРФ.SelectedValue = subject
-        main.cmbox_Лесничество.SelectedValue = forestry
-        main.btn_Подтвердить.PerformClick()
-        Return main
-    End Function
-
     Private Shared Function Restart() As frmMain
         CloseMain()
         Return StartMain()
@@ -17,8 +9,7 @@ Public Class MainWindowTests
 
     <Fact>
     Public Sub ConfirmForestrySavesEntryAndSurvivesRestart()
-        Fresh()
-        Dim main = Confirm("24", "2402")
+        Dim main = Workstation("24", "2402")
         Assert.Equal({"24|2402"}, Column("SELECT КодСубъектаРФ || '|' || КодЛесничества FROM Вход"))
         Assert.True(main.Panel_2_ВыборБДОИП24.Enabled)
         Assert.False(main.btn_Ввод_суб.Enabled)
@@ -30,8 +21,7 @@ Public Class MainWindowTests
 
     <Fact>
     Public Sub ConfirmWholeSubjectOffersSubjectView()
-        Fresh()
-        Dim main = Confirm("17", "*")
+        Dim main = Workstation("17", "*")
         Assert.Equal({"17|*"}, Column("SELECT КодСубъектаРФ || '|' || КодЛесничества FROM Вход"))
         Assert.True(main.btn_Ввод_суб.Enabled)
         main = Restart()
@@ -46,8 +36,7 @@ Public Class MainWindowTests
 
     <Fact>
     Public Sub ChangeOrganisationAsksThenClearsEverything()
-        Fresh()
-        Dim main = Confirm("24", "2401")
+        Dim main = Workstation("24", "2401")
         SeedData()
         Answers.Enqueue(DialogResult.No)
         main.btn_Изменить.PerformClick()
@@ -64,8 +53,7 @@ Public Class MainWindowTests
 
     <Fact>
     Public Sub ClearDatabaseKeepsOrganisation()
-        Fresh()
-        Dim main = Confirm("24", "2401")
+        Dim main = Workstation("24", "2401")
         SeedData()
         main.btn_ОчиститьВсе.PerformClick()
         Assert.Contains("Данные очищены", Messages)
@@ -76,8 +64,7 @@ Public Class MainWindowTests
 
     <Fact>
     Public Sub ChosenPeriodIsStoredAndShownAtNextStart()
-        Fresh()
-        Dim main = Confirm("24", "2401")
+        Dim main = Workstation("24", "2401")
         main.cmbox_ПериодОтчета.SelectedIndex = 2
         Dim period = main.cmbox_ПериодОтчета.Text
         GetType(ComboBox).GetMethod("OnSelectionChangeCommitted", BindingFlags.Instance Or BindingFlags.NonPublic).Invoke(main.cmbox_ПериодОтчета, {EventArgs.Empty})
@@ -88,8 +75,7 @@ Public Class MainWindowTests
 
     <Fact>
     Public Sub ExitCompactsDatabaseWithoutErrorBox()
-        Fresh()
-        Dim main = Confirm("24", "2401")
+        Dim main = Workstation("24", "2401")
         SeedData()
         main.btn_Выход.PerformClick()
         Application.DoEvents()

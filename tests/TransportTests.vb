@@ -2,48 +2,10 @@ Imports System.Reflection
 Imports _0_ГЛР_DORRERA_24
 
 ''' <summary>
-''' Transport files (btn_Пересылка, btn_Импорт) and the three "Открыть папку" buttons. What the program opens goes to
-''' a stand-in xdg-open put first in PATH, which writes the path it is given to a log.
+''' Transport files (btn_Пересылка, btn_Импорт) and the three "Открыть папку" buttons.
 ''' </summary>
 Public Class TransportTests
-    Private Shared ReadOnly OpenedLog As String = Path.Combine(Dir, "opened.txt")
     Private Shared ReadOnly Saved As String = Path.Combine(Dir, "transport-saved")
-
-    Shared Sub New()
-        Dim bin = Path.Combine(Dir, "opener")
-        Directory.CreateDirectory(bin)
-        File.WriteAllText(Path.Combine(bin, "xdg-open"), "#!/bin/sh" & vbLf & "echo ""$1"" >> '" & OpenedLog & "'" & vbLf)
-        Shell("chmod +x """ & Path.Combine(bin, "xdg-open") & """", AppWinStyle.Hide, True)
-        Environment.SetEnvironmentVariable("PATH", bin & ":" & Environment.GetEnvironmentVariable("PATH"))
-    End Sub
-
-    ' Harness's answerer picks the button by its DialogResult, which Mono's message box leaves None (its buttons set the
-    ' form's result when clicked), so it throws inside the box. Here it is stopped and the button is pressed by its text.
-    Private Shared ReadOnly HarnessAnswerer As Timer = GetType(Harness).GetField("_Answerer", BindingFlags.NonPublic Or BindingFlags.Static).GetValue(Nothing)
-    Private Shared WithEvents Presser As New Timer With {.Interval = 30}
-
-    Private Shared Sub Presser_Tick(sender As Object, e As EventArgs) Handles Presser.Tick
-        Dim boxType = GetType(MessageBox).GetNestedType("MessageBoxForm", BindingFlags.NonPublic)
-        For Each box In Application.OpenForms.Cast(Of Form).Where(Function(f) f.GetType() Is boxType).ToArray()
-            Messages.Add(boxType.GetField("msgbox_text", BindingFlags.Instance Or BindingFlags.NonPublic).GetValue(box))
-            Dim buttons = box.Controls.OfType(Of Button)().ToList()
-            Dim wanted = If(Answers.Count > 0, Answers.Dequeue().ToString(), If(buttons.Any(Function(b) b.Text = "Yes"), "Yes", "OK"))
-            buttons.First(Function(b) b.Text = wanted).PerformClick()
-        Next
-    End Sub
-
-    ''' <summary>Fresh start confirmed as the subject and forestry ("*" for "(Все)").</summary>
-    Private Shared Function Workstation(subject As String, forestry As String) As frmMain
-        Fresh()
-        HarnessAnswerer.Stop()
-        Presser.Start()
-        If File.Exists(OpenedLog) Then File.Delete(OpenedLog)
-        Dim main = StartMain()
-        main.cmbox_СубъектРФ.SelectedValue = subject
-        main.cmbox_Лесничество.SelectedValue = forestry
-        main.btn_Подтвердить.PerformClick()
-        Return main
-    End Function
 
     ''' <summary>One line of a forestry's form with its area in the first column, as the data entry saves it.</summary>
     Private Shared Sub Seed(subject As String, forestry As String, culture As String, area As Double)
@@ -86,15 +48,6 @@ Public Class TransportTests
 
     Private Shared Function Protocol() As String
         Return File.ReadAllText(Path.Combine(Dir, "ПротоколЗагрузки.txt"), Text.Encoding.GetEncoding(1251))
-    End Function
-
-    ''' <summary>The paths given to the opener, once there are as many as expected (it runs beside the program).</summary>
-    Private Shared Function Opened(count As Integer) As String()
-        For i = 1 To 100
-            If File.Exists(OpenedLog) AndAlso File.ReadAllLines(OpenedLog).Length >= count Then Exit For
-            Threading.Thread.Sleep(50)
-        Next
-        Return File.ReadAllLines(OpenedLog)
     End Function
 
     <Fact>
