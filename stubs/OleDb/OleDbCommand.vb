@@ -26,7 +26,8 @@ Namespace Global.System.Data.OleDb
             For i As Integer = 0 To Parameters.Values.Count - 1
                 Dim value As Object = Parameters.Values(i)
                 If types IsNot Nothing AndAlso i < types.Count Then value = JetSql.ToColumnType(value, types(i))
-                cmd.Parameters.Add(New SqliteParameter(Parameters.Names(i), value))
+                ' "?" is OLE DB's nameless marker; two parameters of one name would bind one value.
+                cmd.Parameters.Add(New SqliteParameter(If(Parameters.Names(i) = "?", Nothing, Parameters.Names(i)), value))
             Next
             Return cmd
         End Function
