@@ -5,30 +5,19 @@ Imports _0_ГЛР_DORRERA_24
 ''' <summary>
 ''' Export to Excel (btn_Экспорт) and the PPP_lesfond import (btn_ИмпортPPP), through the main form.
 ''' Workbooks are SpreadsheetML: the saved reports are read as XML, the import's input is written here.
-''' What the program opens goes to a stand-in xdg-open put first in PATH, which writes the path to a log.
 ''' </summary>
 Public Class ExcelTests
     Private Shared ReadOnly ss As XNamespace = "urn:schemas-microsoft-com:office:spreadsheet"
-    Private Shared ReadOnly OpenedLog As String = Path.Combine(Dir, "excel-opened.txt")
 
     ' Lines 10 and 11 (12) of two forestries, consistent enough for the control check to pass.
     Private Const ДанныеЛесничеств As String =
         "INSERT INTO Данные_13ГЛР (КодСубъектаРФ, КодЛесничества, КодЛесКультуры, ЛесНасажденияВсегоПО, НесомкнувшиесяВсегоПО) VALUES " &
         "('{0}', '{1}', '100', 120.5, 30), ('{0}', '{1}', '110', 100.5, 20), ('{0}', '{2}', '100', 50, 5), ('{0}', '{2}', '120', 50, 5)"
 
-    Shared Sub New()
-        Dim bin = Path.Combine(Dir, "excel-opener")
-        Directory.CreateDirectory(bin)
-        File.WriteAllText(Path.Combine(bin, "xdg-open"), "#!/bin/sh" & vbLf & "echo ""$1"" >> '" & OpenedLog & "'" & vbLf)
-        Shell("chmod +x """ & Path.Combine(bin, "xdg-open") & """", AppWinStyle.Hide, True)
-        Environment.SetEnvironmentVariable("PATH", bin & ":" & Environment.GetEnvironmentVariable("PATH"))
-    End Sub
-
     <Fact>
     Public Sub ExportForForestryWritesItsTwoReports()
-        Fresh()
+        Dim main = Workstation("24", "2401")
         Column(String.Format(ДанныеЛесничеств, "24", "2401", "2402"))
-        Dim main = Confirm("24", "2401")
         main.btn_Экспорт.PerformClick()
 
         Dim folder = Path.Combine(Dir, "Выходные_документы", Now.Year & "_" & Now.Month & "_" & Now.Day)
@@ -50,15 +39,14 @@ Public Class ExcelTests
         Assert.Contains(Messages, Function(m) m.StartsWith("Файлы сохранены в папку"))
 
         main.Button1.PerformClick()
-        Assert.Equal(Dir & "/Выходные_документы", Opened())
+        Assert.Equal(Dir & "/Выходные_документы", Opened(1).Single())
     End Sub
 
     <Fact>
     Public Sub ExportForAllForestriesWritesFourReports()
-        Fresh()
+        Dim main = Workstation("17", "*")
         Column(String.Format(ДанныеЛесничеств, "17", "1701", "1702"))
         Column("INSERT INTO Данные_13ГЛР_суб (КодСубъектаРФ, КодЛесКультуры, ЛесНасажденияВсегоПО) VALUES ('17', '100', 0.17), ('17', '110', 0.1), ('17', '120', 0.05)")
-        Dim main = Confirm("17", "*")
         main.btn_Экспорт.PerformClick()
 
         Dim folder = Path.Combine(Dir, "Выходные_документы", Now.Year & "_" & Now.Month & "_" & Now.Day)
@@ -85,10 +73,9 @@ Public Class ExcelTests
 
     <Fact>
     Public Sub PppImportForForestryReplacesItsLines()
-        Fresh()
+        Dim main = Workstation("24", "2401")
         Column("INSERT INTO Данные_13ГЛР (КодСубъектаРФ, КодЛесничества, КодЛесКультуры, ЛесНасажденияВсегоПО) VALUES " &
                "('24', '2401', '120', 9), ('24', '2401', '130', 7), ('24', '2402', '100', 5)")
-        Dim main = Confirm("24", "2401")
         ' Line 130 is entered by hand and kept.
         Workbook("ppp.xls", "форма 13 ГЛР", {"Красноярский край", "Ачинское лесничество", "100", "12,5", "", "3"},
                  {"Красноярский край", "Ачинское лесничество", "110", "12.5"}, {"Красноярский край", "Ачинское лесничество", "130", "99"})
@@ -98,14 +85,13 @@ Public Class ExcelTests
                      Column("SELECT КодЛесничества || ' ' || КодЛесКультуры || ' ' || ЛесНасажденияВсегоПО || ' ' || ЛесНасажденияПГ FROM Данные_13ГЛР ORDER BY 1"))
         Assert.Empty(Column("SELECT * FROM Данные_13ГЛР_ppp_lesfond"))
         Assert.Contains("ИМПОРТИРОВАНО:  2 записей", Protocol())
-        Assert.Equal(Dir & "/ПротоколЗагрузки.txt", Opened())
+        Assert.Equal(Dir & "/ПротоколЗагрузки.txt", Opened(1).Single())
     End Sub
 
     <Fact>
     Public Sub PppImportForSubjectLoadsSubjectTable()
-        Fresh()
+        Dim main = Workstation("17", "*")
         Column("INSERT INTO Данные_13ГЛР_суб (КодСубъектаРФ, КодЛесКультуры, ЛесНасажденияВсегоПО) VALUES ('17', '110', 9), ('17', '230', 7)")
-        Dim main = Confirm("17", "*")
         ' The forestry column is not read. Line 160 is not taken from the file: the subject
         ' recalculation makes it 100 − (110 + 120 + 140 + 150), line 130 being empty.
         Workbook("sub.xls", "форма 13 ГЛР", {"Республика Тыва", "", "100", "0.5"}, {"Республика Тыва", "", "110", "0.3"},
@@ -114,13 +100,12 @@ Public Class ExcelTests
 
         Assert.Equal({"100 0.5", "110 0.3", "120 0.1", "160 0.1", "230 7.0"},
                      Column("SELECT КодЛесКультуры || ' ' || ЛесНасажденияВсегоПО FROM Данные_13ГЛР_суб WHERE КодСубъектаРФ = '17' ORDER BY 1"))
-        Assert.Equal(Dir & "/ПротоколЗагрузки.txt", Opened())
+        Assert.Equal(Dir & "/ПротоколЗагрузки.txt", Opened(1).Single())
     End Sub
 
     <Fact>
     Public Sub PppImportRejectsWrongSheetValueAndLine()
-        Fresh()
-        Dim main = Confirm("24", "2401")
+        Dim main = Workstation("24", "2401")
         Workbook("sheet.xls", "Лист1", {"Красноярский край", "Ачинское лесничество", "100", "1"})
         Workbook("value.xls", "форма 13 ГЛР", {"Красноярский край", "Ачинское лесничество", "100", "1"}, {"Красноярский край", "Ачинское лесничество", "110", "1", "", "много"})
         Workbook("line.xls", "форма 13 ГЛР", {"Красноярский край", "Ачинское лесничество", "999", "1"})
@@ -132,29 +117,6 @@ Public Class ExcelTests
         Assert.Empty(Column("SELECT КодЛесКультуры FROM Данные_13ГЛР UNION ALL SELECT КодЛесКультуры FROM Данные_13ГЛР_ppp_lesfond"))
         Assert.Contains(Messages, Function(m) m.StartsWith("Не загружены файлы"))
     End Sub
-
-    ''' <summary>Starts the program and confirms the organisation ("*" = "(Все)").</summary>
-    Private Shared Function Confirm(subject As String, forestry As String) As frmMain
-        If File.Exists(OpenedLog) Then File.Delete(OpenedLog)
-        Dim main = StartMain()
-        main.cmbox_СубъектРФ.SelectedValue = subject
-        main.cmbox_Лесничество.SelectedValue = forestry
-        main.btn_Подтвердить.PerformClick()
-        Return main
-    End Function
-
-    Private Shared Function Protocol() As String
-        Return File.ReadAllText(Path.Combine(Dir, "ПротоколЗагрузки.txt"), Text.Encoding.GetEncoding(1251))
-    End Function
-
-    ''' <summary>The one path given to the opener, once it has written it (it runs beside the program).</summary>
-    Private Shared Function Opened() As String
-        For i = 1 To 100
-            If File.Exists(OpenedLog) AndAlso File.ReadAllLines(OpenedLog).Length > 0 Then Exit For
-            Threading.Thread.Sleep(50)
-        Next
-        Return File.ReadAllLines(OpenedLog).Single()
-    End Function
 
     ''' <summary>A workbook in Загрузка whose first sheet holds the rows from row 12 on.</summary>
     Private Shared Sub Workbook(name As String, sheet As String, ParamArray rows As String()())

@@ -77,6 +77,11 @@ Public Module Harness
         Return main
     End Function
 
+    ''' <summary>The load protocol the imports write.</summary>
+    Public Function Protocol() As String
+        Return File.ReadAllText(Path.Combine(Dir, "ПротоколЗагрузки.txt"), Text.Encoding.GetEncoding(1251))
+    End Function
+
     Public Sub CloseMain()
         For Each f In Application.OpenForms.Cast(Of Form).ToArray()
             f.Close()

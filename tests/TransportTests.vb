@@ -46,10 +46,6 @@ Public Class TransportTests
         Directory.CreateDirectory(Saved)
     End Sub
 
-    Private Shared Function Protocol() As String
-        Return File.ReadAllText(Path.Combine(Dir, "ПротоколЗагрузки.txt"), Text.Encoding.GetEncoding(1251))
-    End Function
-
     <Fact>
     Public Sub TwoForestryFilesMergeIntoTheSubject()
         ClearSaved()
