@@ -7,7 +7,9 @@ Partial Public Class frmContracts
     ''' </summary>
     Private Sub dtGrid_CellValueChanged(sender As Object, e As DataGridViewCellEventArgs) Handles dtGrid.CellValueChanged
         Try
-            If e.RowIndex >= 0 Then
+            ' Mono also raises this event when the current cell is left unedited (the hidden key
+            ' column at load among them); key columns before indColStart are never edited.
+            If e.RowIndex >= 0 And e.ColumnIndex >= indColStart Then
                 Dim r_sum As Decimal = 0
                 Dim col As String = dtGrid.Columns(e.ColumnIndex).Name.ToString
                 Dim субъект As String = dtGrid.Rows(e.RowIndex).Cells("КодСубъектаРФ").Value.ToString
@@ -596,7 +598,8 @@ Partial Public Class frmContracts
                     ' is set to 30. A negative remainder is never written; the edited cell is
                     ' reset to 0 instead.
                     If lesostan - cel20 >= 0 Then
-                        dtGrid.Rows(i_20).Cells(e.ColumnIndex).Value = lesostan - cel20
+                        ' Written only when it differs: on Mono every write raises this event again.
+                        If dtGrid.Rows(i_20).Cells(e.ColumnIndex).Value <> lesostan - cel20 Then dtGrid.Rows(i_20).Cells(e.ColumnIndex).Value = lesostan - cel20
                     Else
                         MsgBox("Площадь лиственницы должна быть меньше или равна площади иных древесных пород!!!")
                         dtGrid.Rows(e.RowIndex).Cells(e.ColumnIndex).Value = 0
