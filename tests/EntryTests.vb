@@ -1,39 +1,17 @@
 Imports System.Reflection
-Imports System.Text
 Imports _0_ГЛР_DORRERA_24
 
 ''' <summary>
 ''' Forestry data entry (frmContracts), the subject view (frmContractsS) and the control check, from the
-''' main window's buttons. The desktop opener is a script on PATH that writes down what it was asked to open.
+''' main window's buttons.
 ''' </summary>
 Public Class EntryTests
-    Implements IDisposable
-    Private Shared ReadOnly Opened As String = Path.Combine(Dir, "opened.log")
-    Private Shared ReadOnly BoxType As Type = GetType(MessageBox).GetNestedType("MessageBoxForm", BindingFlags.NonPublic)
-    Private Shared ReadOnly HarnessAnswerer As Timer = GetType(Harness).GetField("_Answerer", BindingFlags.NonPublic Or BindingFlags.Static).GetValue(Nothing)
-    Private Shared WithEvents Answerer As New Timer With {.Interval = 30}
-
-    Shared Sub New()
-        Dim bin = Path.Combine(Dir, "opener")
-        Directory.CreateDirectory(bin)
-        File.WriteAllText(Path.Combine(bin, "xdg-open"), "#!/bin/sh" & vbLf & "echo ""$1"" >> """ & Opened & """" & vbLf)
-        Shell("chmod +x """ & Path.Combine(bin, "xdg-open") & """", AppWinStyle.Hide, True)
-        Environment.SetEnvironmentVariable("PATH", bin & ":" & Environment.GetEnvironmentVariable("PATH"))
-    End Sub
-
     ''' <summary>A fresh database with the given rows, and the main form with subject and forestry confirmed.</summary>
     Private Shared Function Start(subject As String, forestry As String, ParamArray seed() As String) As frmMain
-        Fresh()
-        HarnessAnswerer.Stop()
-        Answerer.Start()
-        File.Delete(Opened)
+        Dim main = Workstation(subject, forestry)
         For Each statement In seed
-            Exec(statement)
+            Column(statement)
         Next
-        Dim main = StartMain()
-        main.cmbox_СубъектРФ.SelectedValue = subject
-        main.cmbox_Лесничество.SelectedValue = forestry
-        main.btn_Подтвердить.PerformClick()
         Return main
     End Function
 
@@ -68,18 +46,6 @@ Public Class EntryTests
         grid.EditingControl.Text = text
         grid.EndEdit()
     End Sub
-
-    Private Shared Function Protocol(name As String) As String
-        Return File.ReadAllText(Path.Combine(Dir, name), Encoding.GetEncoding(1251))
-    End Function
-
-    Private Shared Function OpenedFiles() As String
-        Dim until = Now.AddSeconds(5)
-        While Not File.Exists(Opened) And Now < until
-            Threading.Thread.Sleep(50)
-        End While
-        Return If(File.Exists(Opened), File.ReadAllText(Opened), "")
-    End Function
 
     Private Const Total As String = "ЛесНасажденияВсегоПО"
 
@@ -117,7 +83,7 @@ Public Class EntryTests
         Assert.Equal(7.0, Cell(f.dtGrid, "100", Total).Value)
 
         ' The switch saves the loaded rows back over what the table holds.
-        Exec("DELETE FROM Данные_13ГЛР")
+        Column("DELETE FROM Данные_13ГЛР")
         f.cmbox_Лесничество.SelectedValue = "2402"
         GetType(ComboBox).GetMethod("OnSelectionChangeCommitted", BindingFlags.Instance Or BindingFlags.NonPublic).Invoke(f.cmbox_Лесничество, {EventArgs.Empty})
         Assert.Equal("Енисейское лесничество", f.lbl_Lesn.Text)
@@ -169,7 +135,7 @@ Public Class EntryTests
         Assert.Contains("АЧИНСКОЕ ЛЕСНИЧЕСТВО", text)
         Assert.Contains("строка 10 (50 га) должна быть РАВНА сумме строк 11+12+13+14+15+16 (10 га)", text)
         Assert.Contains("В строке 10 (0 га) графа 'проведено лесовосст. меропр, га' должна быть БОЛЬШЕ или РАВНА", text)
-        Assert.EndsWith("ПротоколОшибок.txt" & vbLf, OpenedFiles())
+        Assert.EndsWith("ПротоколОшибок.txt", Opened(1).Last())
 
         Answers.Enqueue(DialogResult.Yes)
         f.btn_Close.PerformClick()
@@ -208,7 +174,7 @@ Public Class EntryTests
         Assert.Contains("РЕСПУБЛИКА ТЫВА", text)
         Assert.Contains("Не загружены данные PPP_lesfond.", text)
         Assert.Contains("Загружено 0 из 2 лесничеств.", text)
-        Assert.EndsWith("ПротоколОшибок.txt" & vbLf, OpenedFiles())
+        Assert.EndsWith("ПротоколОшибок.txt", Opened(1).Last())
     End Sub
 
     ''' <summary>The control check: no errors gives the message; errors go to ПротоколКонтроля.txt, which is opened.
@@ -228,7 +194,7 @@ Public Class EntryTests
         Assert.Contains("строка 10 (1 тыс.га) должна быть БОЛЬШЕ или РАВНА сумме строк 11+12+13+14+15+16 (1,4 тыс.га)", text)
         Assert.Contains("АЧИНСКОЕ ЛЕСНИЧЕСТВО", text)
         Assert.Contains("строка 10 (5 га) должна быть РАВНА сумме строк 11+12+13+14+15+16 (6 га)", text)
-        Assert.EndsWith("ПротоколКонтроля.txt" & vbLf, OpenedFiles())
+        Assert.EndsWith("ПротоколКонтроля.txt", Opened(1).Last())
 
         main = Start("24", "*", Row("2401", "100", 5), Row("2401", "110", 5))
         main.btn_Контроль.PerformClick()
@@ -236,32 +202,5 @@ Public Class EntryTests
         Assert.Contains("Загружено 1 из 3 лесничеств.", text)
         Assert.Contains("Не загружены данные PPP_lesfond.", text)
         Assert.Empty(Messages)
-    End Sub
-
-    ''' <summary>The harness's answerer, pressing the button by its text: Mono's message box buttons carry no
-    ''' DialogResult (their Click handlers set the box's result), so the harness finds none to press.</summary>
-    Private Shared Sub Answerer_Tick(sender As Object, e As EventArgs) Handles Answerer.Tick
-        For Each box In Application.OpenForms.Cast(Of Form)().Where(Function(f) f.GetType() Is BoxType).ToArray()
-            Dim buttons = box.Controls.OfType(Of Button)().ToList()
-            If buttons.Count = 0 Then Continue For
-            Messages.Add(BoxType.GetField("msgbox_text", BindingFlags.Instance Or BindingFlags.NonPublic).GetValue(box))
-            Dim wanted = If(Answers.Count > 0, Answers.Dequeue(), If(buttons.Any(Function(b) b.Text = "Yes"), DialogResult.Yes, DialogResult.OK))
-            Dim button = If(buttons.FirstOrDefault(Function(b) b.Text = wanted.ToString()), buttons(0))
-            button.PerformClick()
-        Next
-    End Sub
-
-    Public Sub Dispose() Implements IDisposable.Dispose
-        CloseMain()
-        Answerer.Stop()
-    End Sub
-
-    Private Shared Sub Exec(sql As String)
-        Using cn As New Mono.Data.Sqlite.SqliteConnection("Data Source=" & Path.Combine(Dir, "БД_13_ГЛР_1.5.mdb"))
-            cn.Open()
-            Using cmd As New Mono.Data.Sqlite.SqliteCommand(sql, cn)
-                cmd.ExecuteNonQuery()
-            End Using
-        End Using
     End Sub
 End Class

@@ -21,6 +21,8 @@ Public Module Harness
 
     ''' <summary>A new database from the build, empty work folders and protocols.</summary>
     Public Sub Fresh()
+        Answers.Clear()
+        Answerer.Start()
         CloseMain()
         File.Copy(Path.Combine(Dir, "clean", "БД_13_ГЛР_1.5.mdb"), Path.Combine(Dir, "БД_13_ГЛР_1.5.mdb"), True)
         For Each folder In {"Загрузка", "АрхивыДляПересылки", "Выходные_документы"}
@@ -31,9 +33,7 @@ Public Module Harness
         Next
         If File.Exists(OpenedLog) Then File.Delete(OpenedLog)
         Directory.SetCurrentDirectory(Dir)
-        Answers.Clear()
         Messages.Clear()
-        Answerer.Start()
     End Sub
 
     ''' <summary>
@@ -77,13 +77,14 @@ Public Module Harness
         Return main
     End Function
 
-    ''' <summary>The load protocol the imports write.</summary>
-    Public Function Protocol() As String
-        Return File.ReadAllText(Path.Combine(Dir, "ПротоколЗагрузки.txt"), Text.Encoding.GetEncoding(1251))
+    ''' <summary>A protocol the program writes (cp1251), by default the imports' load protocol.</summary>
+    Public Function Protocol(Optional name As String = "ПротоколЗагрузки.txt") As String
+        Return File.ReadAllText(Path.Combine(Dir, name), Text.Encoding.GetEncoding(1251))
     End Function
 
+    ''' <summary>Closes the open forms, the last opened first: a data form shows the main form again as it closes.</summary>
     Public Sub CloseMain()
-        For Each f In Application.OpenForms.Cast(Of Form).ToArray()
+        For Each f In Application.OpenForms.Cast(Of Form).Reverse().ToArray()
             f.Close()
         Next
         Application.DoEvents()
