@@ -15,21 +15,6 @@ Public Class EntryTests
         Return main
     End Function
 
-    ''' <summary>A row of Данные_13ГЛР (forestry) or Данные_13ГЛР_суб (subject): the culture code, then the 14
-    ''' measures in table order, the missing ones 0.</summary>
-    Private Shared Function Row(forestry As String, culture As String, ParamArray measures() As Double) As String
-        Return Insert("Данные_13ГЛР", "'" & forestry.Substring(0, 2) & "', '" & forestry & "'", culture, measures)
-    End Function
-
-    Private Shared Function SubjectRow(subject As String, culture As String, ParamArray measures() As Double) As String
-        Return Insert("Данные_13ГЛР_суб", "'" & subject & "'", culture, measures)
-    End Function
-
-    Private Shared Function Insert(table As String, codes As String, culture As String, measures() As Double) As String
-        Dim all = measures.Concat(Enumerable.Repeat(0.0, 14 - measures.Length)).Select(Function(m) m.ToString(Globalization.CultureInfo.InvariantCulture))
-        Return String.Format("INSERT INTO {0} VALUES ({1}, '{2}', {3})", table, codes, culture, String.Join(", ", all))
-    End Function
-
     Private Shared Function Find(Of T As Form)() As T
         Application.DoEvents()
         Return Application.OpenForms.OfType(Of T)().Single()

@@ -7,25 +7,12 @@ Imports _0_ГЛР_DORRERA_24
 Public Class TransportTests
     Private Shared ReadOnly Saved As String = Path.Combine(Dir, "transport-saved")
 
-    ''' <summary>One line of a forestry's form with its area in the first column, as the data entry saves it.</summary>
-    Private Shared Sub Seed(subject As String, forestry As String, culture As String, area As Double)
-        Using cn As New Mono.Data.Sqlite.SqliteConnection("Data Source=" & Path.Combine(Dir, "БД_13_ГЛР_1.5.mdb")), cmd = cn.CreateCommand()
-            cn.Open()
-            cmd.CommandText = "INSERT INTO Данные_13ГЛР (КодСубъектаРФ, КодЛесничества, КодЛесКультуры, ЛесНасажденияВсегоПО) VALUES (@s, @f, @c, @a)"
-            cmd.Parameters.AddWithValue("@s", subject)
-            cmd.Parameters.AddWithValue("@f", forestry)
-            cmd.Parameters.AddWithValue("@c", culture)
-            cmd.Parameters.AddWithValue("@a", area)
-            cmd.ExecuteNonQuery()
-        End Using
-    End Sub
-
     ''' <summary>A forestry workstation with the area on lines 10 and 13 (none when 0) makes its transport file, kept aside from the next Fresh.</summary>
     Private Shared Sub MakeFile(subject As String, forestry As String, area As Double)
         Dim main = Workstation(subject, forestry)
         If area <> 0 Then
-            Seed(subject, forestry, "100", area)
-            Seed(subject, forestry, "130", area)
+            Column(Row(forestry, "100", area))
+            Column(Row(forestry, "130", area))
         End If
         main.btn_Пересылка.PerformClick()
         Dim made = Directory.GetFiles(Path.Combine(Dir, "АрхивыДляПересылки"), "*.mdb").Single()
@@ -52,7 +39,7 @@ Public Class TransportTests
         MakeFile("24", "2401", 1250.5)
         MakeFile("24", "2402", 1000.25)
         Dim subject = Workstation("24", "*")
-        Seed("24", "2401", "100", 999) ' forestry A's rows from an earlier import
+        Column(Row("2401", "100", 999)) ' forestry A's rows from an earlier import
         ImportKept(subject)
         Assert.Equal({"1250.5", "1250.5", "1000.25", "1000.25"}, Column("SELECT ЛесНасажденияВсегоПО FROM Данные_13ГЛР ORDER BY КодЛесничества, КодЛесКультуры"))
         Assert.Equal({"2.251"}, Column("SELECT ЛесНасажденияВсегоПО FROM Данные_13ГЛР_суб WHERE КодСубъектаРФ = '24' AND КодЛесКультуры = '130'"))
@@ -63,7 +50,7 @@ Public Class TransportTests
     <Fact>
     Public Sub ControlErrorsMakeNoFileAndOpenTheProtocol()
         Dim main = Workstation("24", "2401")
-        Seed("24", "2401", "130", 5) ' line 13 above its total, line 10
+        Column(Row("2401", "130", 5)) ' line 13 above its total, line 10
         main.btn_Пересылка.PerformClick()
         Assert.StartsWith("Исправьте ошибки", Messages.Last())
         Assert.Empty(Directory.GetFiles(Path.Combine(Dir, "АрхивыДляПересылки")))
