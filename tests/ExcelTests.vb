@@ -133,10 +133,10 @@ Public Class ExcelTests
     Private Shared Function Read(file As String) As Func(Of String, String)
         Dim cells As New Dictionary(Of String, String)
         Dim r = 0
-        For Each row In XDocument.Load(file).Descendants(ss + "Worksheet").First().Descendants(ss + "Row")
-            r = If(CType(row.Attribute(ss + "Index"), Integer?), r + 1)
+        For Each line In XDocument.Load(file).Descendants(ss + "Worksheet").First().Descendants(ss + "Row")
+            r = If(CType(line.Attribute(ss + "Index"), Integer?), r + 1)
             Dim c = 0
-            For Each cell In row.Elements(ss + "Cell")
+            For Each cell In line.Elements(ss + "Cell")
                 c = If(CType(cell.Attribute(ss + "Index"), Integer?), c + 1)
                 If cell.Element(ss + "Data") IsNot Nothing Then cells(ChrW(64 + c) & r) = cell.Element(ss + "Data").Value
                 c += If(CType(cell.Attribute(ss + "MergeAcross"), Integer?), 0)
