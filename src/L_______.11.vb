@@ -31,6 +31,7 @@ Partial Module L_Отчёты
             ' Dir returns an empty string when the template file is missing.
             If Dir(myFile) = "" Then
                 MsgBox("В текущей директории не найден файл шаблона " & Shablon_GLR_lesn)
+                myConnBD.Close()
                 Exit Sub
             End If
 
@@ -38,6 +39,7 @@ Partial Module L_Отчёты
 
             If (mySub = "") Or (myLesn = "") Then
                 MsgBox("Не указан субъект или лесничество для формирования отчёта!!!")
+                myConnBD.Close()
                 Exit Sub
             End If
 
