@@ -34,12 +34,12 @@ Partial Module L_Отчёты
             filename1 = PathAll & "\Шаблоны\" & Shablon_GLR_lesn
 
             ' Dir$ returns an empty string when the template file is absent.
-            If Dir$(filename1) = "" Then MsgBox("В текущей директории не найден файл шаблона " & Shablon_GLR_lesn) : Exit Sub
+            If Dir$(filename1) = "" Then MsgBox("В текущей директории не найден файл шаблона " & Shablon_GLR_lesn) : conn.Close() : Exit Sub
 
             L_program.L_СозданиеПапки()
 
 
-            If mySub = "" Or myLesn = "" Then MsgBox("Не указан субъект или лесничество для формирования отчёта!!!") : Exit Sub
+            If mySub = "" Or myLesn = "" Then MsgBox("Не указан субъект или лесничество для формирования отчёта!!!") : conn.Close() : Exit Sub
 
             ' The first SELECT returns the stored rows. The UNION part adds a zero-filled row for
             ' each line code in Сп_СпособЛВ_12 that a district has no data for, so every line of
