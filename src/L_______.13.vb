@@ -32,6 +32,7 @@ Partial Module L_Отчёты
             Dim Dlina2 As String = Dir(myNewPrj)        'проверяем существует ли файл шаблона
             If Dlina2 = "" Then
                 MsgBox("В текущей директории не найден файл шаблона " & myPrj)
+                CN.Close()
                 Exit Sub
             End If
             'Проверака наличия папки Выходные_документы в директории
@@ -40,6 +41,7 @@ Partial Module L_Отчёты
             'Начало проверки
             If mySub = "" Or myLesn = "" Then
                 MsgBox("Не указан субъект или лесничество для формирования отчёта!!!")
+                CN.Close()
                 Exit Sub
             End If
 
