@@ -36,6 +36,7 @@ Partial Module L_Отчёты
             ' The template must exist before any folder is made or Excel is started.
             If Dir(strFilenameXLS, FileAttribute.Normal) = "" Then
                 MsgBox("В текущей директории не найден файл шаблона " & FileName1)
+                myConnectionA.Close()
                 Exit Sub
             End If
 
@@ -46,6 +47,7 @@ Partial Module L_Отчёты
 
             If mySub = "" Or myLesn = "" Then
                 MsgBox("Не указан субъект или лесничество для формирования отчёта!!!")
+                myConnectionA.Close()
                 Exit Sub
             End If
 
