@@ -30,6 +30,7 @@ Partial Module L_Отчёты
             ' Excel is started.
             If Dir(SabDoc) = "" Then
                 MsgBox("В текущей директории не найден файл шаблона " & Shablon_GLR_lesn)
+                cnAccess.Close()
                 Exit Sub
             End If
 
@@ -39,6 +40,7 @@ Partial Module L_Отчёты
             ' all-forestries branch.
             If mySub = "" Or myLesn = "" Then
                 MsgBox("Не указан субъект или лесничество для формирования отчёта!!!")
+                cnAccess.Close()
                 Exit Sub
             End If
 
