@@ -31,6 +31,7 @@ Partial Module L_Отчёты
             ' A missing template stops the run before Excel is started.
             If Dir(FullFileName) = "" Then
                 MsgBox("В текущей директории не найден файл шаблона " + Shablon_GLR_lesn)
+                strConn.Close()
                 Exit Sub
             End If
 
@@ -39,6 +40,7 @@ Partial Module L_Отчёты
             ' Both codes are required; "*" counts as given.
             If mySub = "" Or myLesn = "" Then
                 MsgBox("Не указан субъект или лесничество для формирования отчёта!!!")
+                strConn.Close()
                 Exit Sub
             End If
 
@@ -234,6 +236,7 @@ Partial Module L_Отчёты
                 SQL = "SELECT ПериодОтчета.ДатаОтчета FROM ПериодОтчета;"
                 cmd = New OleDbCommand(SQL, strConn)
                 rdr = cmd.ExecuteReader()
+                rdr.Close()
 
                 myWS = fExcel.ActiveWorkbook.Sheets("17-ГЛР_лесничество")
                 myWS.select()
