@@ -24,12 +24,14 @@ Partial Module L_Отчёты
             ' process behind.
             If Dir(myShablon) = "" Then
                 MsgBox("В текущей директории не найден файл шаблона 17-ГЛР_шаблон_суб_итог.xls")
+                conn.Close()
                 Exit Sub
             End If
             L_СозданиеПапки()
 
             If mySub = "" Then
                 MsgBox("Не указан субъект  для формирования отчёта!!!")
+                conn.Close()
                 Exit Sub
             End If
 
@@ -139,12 +141,14 @@ Partial Module L_Отчёты
             myShablon = mypath & "\Шаблоны\" & Shablon_GLR_sub
             If Dir(myShablon) = "" Then
                 MsgBox("В текущей директории не найден файл шаблона " & Shablon_GLR_sub)
+                conn.Close()
                 Exit Sub
             End If
             L_СозданиеПапки()
 
             If mySub = "" Then
                 MsgBox("Не указан субъект  для формирования отчёта!!!")
+                conn.Close()
                 Exit Sub
             End If
 
