@@ -32,6 +32,7 @@ Partial Module L_Отчёты
             'проверить наличие шаблона отчета
             If Dir(strFileOtchet) = "" Then
                 MsgBox("В текущей директории не найден файл шаблона " & Shablon_GLR_sub)
+                cnБД.Close()
                 Exit Sub
             End If
 
@@ -40,6 +41,7 @@ Partial Module L_Отчёты
             'проверка наличия субъекта
             If mySub = "" Then
                 MsgBox("Не указан субъект  для формирования отчёта!!!")
+                cnБД.Close()
                 Exit Sub
             End If
 
