@@ -36,6 +36,7 @@ Partial Module L_Отчёты
 
             If Dir(MyPath) = "" Then
                 MsgBox("В текущей директории не найден файл шаблона 9-ГЛР_шаблон_суб_неокругл.xls")
+                cnOLEDB.Close()
                 Exit Sub
             Else
 
@@ -46,6 +47,7 @@ Partial Module L_Отчёты
             ' Checked before Excel is started, so an empty code opens no workbook.
             If mySub = "" Then
                 MsgBox("Не указан субъект  для формирования отчёта!!!")
+                cnOLEDB.Close()
                 Exit Sub
             Else
 
