@@ -53,6 +53,7 @@ Partial Module L_Отчёты
 
             If Dir(myPath, vbNormal) = "" Then
                 MsgBox("В текущей директории не найден файл шаблона " & Shablon_GLR_lesn)
+                conn.Close()
                 Exit Sub
             End If
 
@@ -62,6 +63,7 @@ Partial Module L_Отчёты
             ' Both codes are needed; an empty one stops the report before Excel starts.
             If mySub = "" Or myLesn = "" Then
                 MsgBox("Не указан субъект или лесничество для формирования отчёта!!!")
+                conn.Close()
                 Exit Sub
             End If
 
