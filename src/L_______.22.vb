@@ -35,6 +35,7 @@ Partial Module L_Отчёты
 
             If Dir(myPatchRep) = "" Then
                 MsgBox("В текущей директории не найден файл шаблона " & FileRez4ГЛР)
+                cn1.Close()
                 Exit Sub
             End If
 
@@ -43,6 +44,7 @@ Partial Module L_Отчёты
 
             If mySub = "" Or myLesn = "" Then
                 MsgBox("Не указан субъект или лесничество для формирования отчёта!!!")
+                cn1.Close()
                 Exit Sub
             End If
 
@@ -201,6 +203,7 @@ Partial Module L_Отчёты
                 SqlString = "SELECT ПериодОтчета.ДатаОтчета FROM ПериодОтчета;"
                 cmd1 = New OleDb.OleDbCommand(SqlString, cn1)
                 rdr = cmd1.ExecuteReader
+                Call rdr.Close()
 
                 myWS = myWBS.ActiveWorkbook.Sheets("4-ГЛР_лесничество")
                 myWS.select
