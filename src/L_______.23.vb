@@ -25,6 +25,7 @@ Partial Module L_Отчёты
 
             If Dir(FNameXLS) = "" Then
                 MsgBox("В текущей директории не найден файл шаблона " & Shablon_GLR_lesn)
+                myConnection.Close()
                 Exit Sub
             End If
 
@@ -34,6 +35,7 @@ Partial Module L_Отчёты
             ' leaves the folder behind.
             If (mySub = "" Or myLesn = "") Then
                 MsgBox("Не указан субъект или лесничество для формирования отчёта!!!")
+                myConnection.Close()
                 Exit Sub
             End If
 
