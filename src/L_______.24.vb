@@ -30,6 +30,7 @@ Partial Module L_Отчёты
             ' This check runs before Excel is started.
             If Dir(Shablon_GLR, FileAttribute.Normal) = Nothing Then
                 MsgBox("В текущей директории не найден файл шаблона " & Shablon_GLR_lesn)
+                conn.Close()
                 Exit Sub
             End If
 
@@ -38,6 +39,7 @@ Partial Module L_Отчёты
 
             If mySub = "" Or myLesn = "" Then
                 MsgBox("Не указан субъект или лесничество для формирования отчёта!!!")
+                conn.Close()
                 Exit Sub
             End If
 
