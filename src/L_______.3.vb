@@ -30,6 +30,7 @@ Partial Module L_Отчёты
             ' before Excel is started.
             If Dir$(sFileName) = "" Then
                 MsgBox("В текущей директории не найден файл шаблона " & Shablon_GLR_sub)
+                cnADO.Close()
                 Exit Sub
             End If
             'создание папки для выходных файлов
@@ -37,6 +38,7 @@ Partial Module L_Отчёты
             '==============================================================
             If mySub = "" Then
                 MsgBox("Не указан субъект  для формирования отчёта!!!")
+                cnADO.Close()
                 Exit Sub
             End If
             ' Doubling apostrophes keeps a quote inside the code from ending the SQL string
@@ -90,6 +92,7 @@ Partial Module L_Отчёты
                 CFRXLOut(myWS, String.Format(sSQL, mySub), 21, 6)
                 cmd = New OleDbCommand(String.Format(sSQL, mySub, strКодЛесничества), cnADO)
                 rdr = cmd.ExecuteReader  'выполняем запрос
+                rdr.Close()
                 'вставка дополнительных строк
                 If iRow_Лесничество > 0 Then
                     ' Each district takes a block of 10 rows. The loop inserts n*10-2 rows, e.g.
