@@ -31,6 +31,7 @@ Partial Module L_Отчёты
             'проверка наличия шаблона
             If Dir$(fileSh) = "" Then
                 MsgBox("В текущей директории не найден файл шаблона " & Shablon_GLR_sub)
+                myConn.Close()
                 Exit Sub
             End If
 
@@ -40,6 +41,7 @@ Partial Module L_Отчёты
 
             If mySub = "" Then
                 MsgBox("Не указан субъект  для формирования отчёта!!!")
+                myConn.Close()
                 Exit Sub
             End If
 
@@ -148,6 +150,7 @@ K:
             ' On failure the workbook is not closed here, so only KillEXCEL_V deals with the Excel
             ' instance.
             myConn.Close()
+            L_Выполнение_ПБ.Close()  'закрывается прогресс-бар
             MsgBox(ex.Message)
             KillEXCEL_V(True)
         End Try
@@ -186,6 +189,7 @@ K:
             'проверка наличия шаблона
             If Dir$(fileSh) = "" Then
                 MsgBox("В текущей директории не найден файл шаблона 16-ГЛР_шаблон_суб_неокругл" & NameRep)
+                myConn.Close()
                 Exit Sub
             End If
 
@@ -193,6 +197,7 @@ K:
 
             If mySub = "" Then
                 MsgBox("Не указан субъект  для формирования отчёта!!!")
+                myConn.Close()
                 Exit Sub
             End If
 
