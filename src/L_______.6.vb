@@ -33,6 +33,7 @@ Partial Module L_Отчёты
             ' The template is checked before Excel is started.
             If Dir$(strTokens, FileAttribute.Normal) = "" Then
                 MsgBox("В текущей директории не найден файл шаблона " & Shablon_GLR_sub)
+                myConn.Close()
                 Exit Sub
             End If
 
@@ -42,6 +43,7 @@ Partial Module L_Отчёты
 
             If mySub = "" Then
                 MsgBox("Не указан субъект  для формирования отчёта!!!")
+                myConn.Close()
                 Exit Sub
             End If
 
@@ -169,6 +171,7 @@ Partial Module L_Отчёты
 
             If Dir$(strTokens, FileAttribute.Normal) = "" Then
                 MsgBox("В текущей директории не найден файл шаблона " & Шаблон_приказа_суб)
+                myConn.Close()
                 Exit Sub
             End If
 
@@ -178,6 +181,7 @@ Partial Module L_Отчёты
 
             If mySub = "" Then
                 MsgBox("Не указан субъект  для формирования отчёта!!!")
+                myConn.Close()
                 Exit Sub
             End If
 
