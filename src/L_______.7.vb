@@ -32,12 +32,14 @@ Partial Module L_Отчёты
             myFile = myPath & "\Шаблоны\" & Shablon_GLR_sub ' строка пути к файлу
             If Dir(myFile) = "" Then            ' проверка задания пути
                 MsgBox("В текущей директории не найден файл шаблона " & Shablon_GLR_sub)
+                L_НоваяБД.Close()
                 Exit Sub
             End If
             '-------------------------------СОЗДАНИЕ ПАПОК ДЛЯ ДОКУМЕНТОВ
             Call L_СозданиеПапки()
             If mySub = "" Then
                 MsgBox("Не указан субъект  для формирования отчёта!!!")
+                L_НоваяБД.Close()
                 Exit Sub
             End If
             ' Single quotes are doubled because the code is placed inside '...' literals in every
