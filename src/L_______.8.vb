@@ -31,6 +31,7 @@ Partial Module L_Отчёты
             ' Dir returns an empty string when the template file does not exist.
             If Dir(myWB) = "" Then
                 MsgBox("В текущей директории не найден файл шаблона " + mdlПараметры.Shablon_GLR_lesn)
+                cnBD1.Close()
                 Exit Sub
             End If
 
@@ -38,6 +39,7 @@ Partial Module L_Отчёты
 
             If mySub = "" Then
                 MsgBox("Не указан субъект для формирования отчёта!!!")
+                cnBD1.Close()
                 Exit Sub
             Else
             End If
