@@ -50,6 +50,7 @@ Partial Module L_Отчёты
             'Проверим, а есть ли он там
             If Dir(sFileNameShab) = "" Then
                 MsgBox("В текущей директории не найден файл шаблона " + Shablon_GLR_lesn)
+                cnCurs.Close()
                 Exit Sub
             End If
 
@@ -57,6 +58,7 @@ Partial Module L_Отчёты
 
             If mySub = "" Then
                 MsgBox("Не указан субъект для формирования отчёта!!!")
+                cnCurs.Close()
                 Exit Sub
             End If
 
