@@ -3,7 +3,7 @@ Partial Module L_Отчёты
     Sub L_Форма_ГЛР()
         Dim sSQL As String = ""
         Dim cmd As New OleDb.OleDbCommand
-        Dim dr As OleDb.OleDbDataReader
+        Dim dr As OleDb.OleDbDataReader = Nothing
         Dim str1 As String = ""
         Dim str2 As String = ""
 
@@ -11,18 +11,21 @@ Partial Module L_Отчёты
 
         cn.ConnectionString = String.Format(strConnBD, strBD)
         cn.Open()
-        cmd = New OleDb.OleDbCommand(sSQL, cn)
-        dr = cmd.ExecuteReader
-        Do While dr.Read
-            str1 = dr(0) 'код субъекта 
-            str2 = dr(1) 'код лесничества 
-            ' Only the first row of Вход is read. If the table is empty, both codes stay "" and
-            ' the check below stops the report.
-            Exit Do
-        Loop
-        ' The reader is closed before the shared connection cn.
-        dr.Close()
-        cn.Close()
+        Try
+            cmd = New OleDb.OleDbCommand(sSQL, cn)
+            dr = cmd.ExecuteReader
+            Do While dr.Read
+                str1 = If(IsDBNull(dr(0)), "", CStr(dr(0))) 'код субъекта 
+                str2 = If(IsDBNull(dr(1)), "", CStr(dr(1))) 'код лесничества 
+                ' Only the first row of Вход is read. If the table is empty, both codes stay "" and
+                ' the check below stops the report.
+                Exit Do
+            Loop
+        Finally
+            ' The reader is closed before the shared connection cn.
+            If dr IsNot Nothing Then dr.Close()
+            cn.Close()
+        End Try
 
         ' Both codes are checked before any Excel workbook is closed, so a missing code leaves the
         ' user's open workbooks untouched.
