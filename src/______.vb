@@ -26,6 +26,7 @@ Partial Module L_Отчёты
             ' Dir returns an empty string when the path does not exist.
             If Dir(rowN) = "" Then
                 MsgBox("В текущей директории не найден файл шаблона " & FN)
+                cnn.Close()
                 Exit Sub
             End If
 
@@ -35,6 +36,7 @@ Partial Module L_Отчёты
             ' Проверка заполнения параметров построения отчёта
             If mySub = "" Or myLesn = "" Then
                 MsgBox("Не указан субъект или лесничество для формирования отчёта!!!")
+                cnn.Close()
                 Exit Sub
             End If
 
