@@ -23,11 +23,13 @@ Partial Module L_Отчёты
             Имяшаблона = IO.Directory.GetCurrentDirectory & "\" & "Шаблоны" & "\" & Shablon_GLR_lesn
             If Dir(Имяшаблона) = "" Then
                 MsgBox("В текущей директории не найден файл шаблона " & Shablon_GLR_lesn)
+                cnAdo.Close()
                 Exit Sub
             End If
             L_СозданиеПапки()
             If mySub = "" Then
                 MsgBox("Не указан субъект для формирования отчёта!!!")
+                cnAdo.Close()
                 Exit Sub
             End If
             strsql = "SELECT Словарь_СубъектовРФ.НаименованиеСубъектаРФ FROM Словарь_СубъектовРФ  WHERE ((Словарь_СубъектовРФ.КодСубъектаРФ)=?);"
