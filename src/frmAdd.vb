@@ -244,9 +244,11 @@ Public Class frmAdd
                     Return False
                 End If
             ElseIf modeF = "2" Then
-                ' Text CInt cannot convert throws. The catch then returns False and no message is
-                ' shown.
-                If txtbox_Количество.Text = "" Or CInt(IIf(txtbox_Количество.Text.ToString = "", 0, txtbox_Количество.Text.ToString)) = 0 Then
+                ' A failed parse leaves int_tmp at 0, so text that is not a whole number gets the
+                ' same message as an empty field.
+                Dim int_tmp As Integer = 0
+                Integer.TryParse(txtbox_Количество.Text.ToString, int_tmp)
+                If int_tmp = 0 Then
                     MsgBox("Поле Количество не может быть пустым или нулевым!")
                     Return False
                 End If
@@ -336,6 +338,7 @@ Public Class frmAdd
             CN.Open()
             ' The delete and insert of an edit commit together or roll back together.
             Dim trans As OleDbTransaction = CN.BeginTransaction(IsolationLevel.ReadCommitted) ' начало транзакции вставки записей
+            Dim blnCommitted As Boolean = False
             Dim cmd As New OleDbCommand()
             cmd.Connection = CN
             cmd.Transaction = trans
@@ -454,6 +457,7 @@ Public Class frmAdd
                     cmd.ExecuteNonQuery()
                     trans.Commit()
                 End If
+                blnCommitted = True
 
                 '   обновляем таблицу 
                 refMain_.m_ДаннВТаблицу()
@@ -470,7 +474,7 @@ Public Class frmAdd
                 ' An added record leaves the form open for the next entry. An edit closes it.
                 If modeSave = False Then Me.Close()
             Catch ex As Exception
-                trans.Rollback()
+                If Not blnCommitted Then trans.Rollback()
                 MsgBox("Ошибка при обновлении данных: " & vbNewLine & ex.Message.ToString(), 48, "Ошибка")
                 Return False
             Finally
