@@ -40,11 +40,10 @@ Partial Public Class frmContracts
             ' The error file may already have been created above before this exit.
             If Not {"13"}.Contains(номерГЛР_безООПТ) Then Exit Sub
 
-            ' Every running process named notepad is terminated, whatever file it has open, not
-            ' only one showing the error file.
+            ' Only notepad processes whose window title shows the error file name are terminated.
             If IO.File.Exists(fileErrors) Then
                 For Each p As Process In Process.GetProcessesByName("notepad")
-                    p.Kill()
+                    If p.MainWindowTitle.IndexOf(Path.GetFileNameWithoutExtension(fileErrors), StringComparison.OrdinalIgnoreCase) >= 0 Then p.Kill()
                 Next
             End If
 

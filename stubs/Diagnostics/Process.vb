@@ -22,6 +22,12 @@ Namespace Global.System.Diagnostics
             Return found.Select(Function(p) New Process(p)).ToArray()
         End Function
 
+        Public ReadOnly Property MainWindowTitle As String
+            Get
+                Return Real.MainWindowTitle
+            End Get
+        End Property
+
         Public Sub Kill()
             Real.Kill()
         End Sub
