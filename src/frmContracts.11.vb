@@ -43,11 +43,10 @@ Partial Public Class frmContracts
             If Not (номерГЛР_безООПТ = "9") Then Exit Sub
 
             If System.IO.File.Exists(fileErrors) Then
-                ' Every running process named notepad is ended, not only one that has this file
-                ' open.
+                ' Only a notepad process whose window title names this file is ended.
                 Dim ProcessArray() = Process.GetProcessesByName("notepad")
                 For Each item In ProcessArray
-                    item.Kill()
+                    If item.MainWindowTitle.Contains(System.IO.Path.GetFileNameWithoutExtension(fileErrors)) Then item.Kill()
                 Next
             End If
 
@@ -68,8 +67,8 @@ Partial Public Class frmContracts
                     ' The timestamp and forestry name are written once per run, before the first
                     ' faulty row. The forestry name comes from that first row.
                     If Not isDirty Then
-                        ' hh gives a 12-hour clock hour with no AM/PM marker.
-                        WriterTXT(fileErrors, Now.ToString("yyyy.MM.dd hh:mm:ss"), True)
+                        ' HH gives a 24-hour clock hour.
+                        WriterTXT(fileErrors, Now.ToString("yyyy.MM.dd HH:mm:ss"), True)
                         ' ToList()(0) throws when no forestry matches the code. The Catch below
                         ' turns that into a message box and ends the check.
                         Dim lesnich As Object = ds.Tables("Словарь_Лесничеств_БезВсе").AsEnumerable().Where(Function(r_) r_.Field(Of String)("КодЛесничества") = lcf2).Select(Function(r_) r_.Field(Of String)("НаименованиеЛесничества")).ToList()(0)
@@ -80,7 +79,7 @@ Partial Public Class frmContracts
 
                     End If
                     WriterTXT(fileErrors, String.Format(message,
-                                                        ds.Tables("Сп_ВидПраваПользования").AsEnumerable().Where(Function(r_) r_.Field(Of String)("ВидПраваПользования") = lcf3).Select(Function(r_) r_.Field(Of String)("ВидПраваПользования")).ToList()(0),
+                                                        ds.Tables("Сп_ВидПраваПользования").AsEnumerable().Where(Function(r_) r_.Field(Of String)("КодВидПраваПользования") = lcf3).Select(Function(r_) r_.Field(Of String)("ВидПраваПользования")).ToList()(0),
                                                         IIf(val1 = 0, "объём", "площадь")), True)
 
                     isDirty = True
@@ -253,8 +252,8 @@ Partial Public Class frmContracts
 #Region "Итоговая сумма по лесничеству"
     ''' <summary>
     ''' For each forestry, rows whose КодВидаРубок starts with 3 get every column from index 11 on
-    ''' overwritten. The new value is that column's sum over all rows of the same subject and
-    ''' forestry, whatever their КодВидаРубок.
+    ''' overwritten. The new value is that column's sum over the rows of the same subject and
+    ''' forestry whose КодВидаРубок does not start with 3.
     ''' </summary>
     Private Sub m_8_ГЛР(Optional ByVal updAll As Boolean = False)
         Dim lcf_ВидРуб As String = ""   'КодВидаРубок
@@ -297,7 +296,7 @@ Partial Public Class frmContracts
                         val1 = ds.Tables("Данные").AsEnumerable.Select(Function(row) New With {Key .row = row, Key .cdR = row.Field(Of String)("КодВидаРубок")}).
                                                                  Select(Function(a) New With {Key .a = a, Key .cdS = a.row.Field(Of String)("КодСубъектаРФ")}).
                                                                  Select(Function(a) New With {Key .a = a, Key .cdL = a.a.row.Field(Of String)("КодЛесничества")}).
-                                                                 Where(Function(a) a.a.cdS = cd_Sub And a.cdL = cd_Les).Select(Function(a) a.a.a.row.Field(Of Decimal)(lcf2)).Sum
+                                                                 Where(Function(a) a.a.cdS = cd_Sub And a.cdL = cd_Les And Not (a.a.a.cdR Like "3*")).Select(Function(a) a.a.a.row.Field(Of Decimal)(lcf2)).Sum
                         rw(iR) = val1
                     Next
                 Next
