@@ -144,7 +144,7 @@ Partial Public Class frmContracts
                 dict_Columns.Add("ЕдИзмЛ", 50)
                 dict_Columns.Add("КодСтроки", 50)
 
-            ElseIf номерГЛР.Contains("4") Then
+            ElseIf номерГЛР.Contains("4") AndAlso номерГЛР <> "14" Then
                 dict_Columns.Add("НаименованиеУчЛесничества", 250)
 
             ElseIf номерГЛР.Contains("8") Then
