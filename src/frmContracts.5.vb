@@ -256,7 +256,14 @@ Partial Public Class frmContracts
 "Вы не можете осуществить переход в другой раздел, пока не отредактируете данные согласно ПротоколОшибок.txt!" & vbCrLf & vbCrLf & vbCrLf &
 "Выход на форму Главная по кнопке ЗАКРЫТЬ.", MsgBoxStyle.Exclamation, "Ошибки")
 
-            If номерГЛР_безООПТ = "9" Then cmbox_Лесничество.SelectedText = lbl_Lesn.Text
+            If номерГЛР_безООПТ = "9" Then
+                For idx As Integer = 0 To cmbox_Лесничество.Items.Count - 1
+                    If cmbox_Лесничество.Items(idx)(2).ToString = lbl_Lesn.Text Then
+                        cmbox_Лесничество.SelectedIndex = idx
+                        Exit For
+                    End If
+                Next
+            End If
 
             If IO.File.Exists(fileErrors) Then
                 Process.Start(fileErrors)
