@@ -7,7 +7,7 @@ Partial Public Class frmContracts
     ''' </summary>
     Sub m_Фильтры(Optional ByVal mode As Integer = 0)  '0- полы фильтров, 1 - сброс общих фильтров, 2 - сброс фильтров по вкладке, 3 - сброс всех 
         Try
-            Dim Фильтр As String = "" : Dim fltr_Вкладка As New ComboBox
+            Dim Фильтр As String = "" : Dim fltr_Вкладка As ComboBox = Nothing
             ' The register section number picks which combo modes 2 and 3 reset. Sections 15 and 2
             ' share one combo.
             Select Case номерГЛР_безООПТ
