@@ -135,7 +135,7 @@ Partial Public Class frmContracts
                                              Let код = CType(r, DataGridViewRow).Cells(строка_с_колонками_СУММ).Value.ToString
                                              Let cdS = CType(r, DataGridViewRow).Cells("КодСубъектаРФ").Value.ToString
                                              Let cdL = CType(r, DataGridViewRow).Cells("КодЛесничества").Value.ToString
-                                             Where cdS = субъект And cdL = лесничество And код = строка_с_колонками_СУММ
+                                             Where cdS = субъект And cdL = лесничество And код = con.Value
                                              Select r
 
                                 If index <> -1 And строки.Count > 0 Then
