@@ -53,12 +53,14 @@ Partial Public Class frmContracts
 
             '1.2 Если файл с ошибками открыт делаем Kill
             If System.IO.File.Exists(mdlПараметры.fileErrors) Then
-                ' Every process named notepad is ended, whatever file it shows. This happens
+                ' Every process named notepad whose window title shows the error file is ended. This happens
                 ' whenever the error file exists, which it does after the lines above.
                 Dim clsProcess() As System.Diagnostics.Process
                 clsProcess = System.Diagnostics.Process.GetProcessesByName("notepad")
                 For Each procNotepad As System.Diagnostics.Process In clsProcess
-                    procNotepad.Kill()
+                    If procNotepad.MainWindowTitle.IndexOf(Path.GetFileNameWithoutExtension(mdlПараметры.fileErrors), StringComparison.OrdinalIgnoreCase) >= 0 Then
+                        procNotepad.Kill()
+                    End If
                 Next
             End If
 
@@ -130,8 +132,8 @@ Partial Public Class frmContracts
                     ' 1.2
                     ' Если обрабатывается лесничество, то ошибки пишем в файл (предварительно записав в файл название лесничества в верхний регистр "РЯМСОЕ")
                     If Not isDirty Then
-                        ' "hh" is the 12-hour clock with no AM/PM marker.
-                        Call WriterTXT(mdlПараметры.fileErrors, Now.ToString("yyyy.MM.dd hh:mm:ss"), True)
+                        ' "HH" is the 24-hour clock.
+                        Call WriterTXT(mdlПараметры.fileErrors, Now.ToString("yyyy.MM.dd HH:mm:ss"), True)
                         Call WriterTXT(mdlПараметры.fileErrors, tmpStr.ToString.ToUpper, True)
                         Call WriterTXT(mdlПараметры.fileErrors, "".PadLeft(30, " "), True)
                     End If
@@ -147,7 +149,7 @@ Partial Public Class frmContracts
                     ' 1.2
                     ' Если обрабатывается лесничество, то ошибки пишем в файл (предварительно записав в файл название лесничества в верхний регистр "РЯМСОЕ")
                     If Not isDirty Then
-                        Call mdlOption.WriterTXT(mdlПараметры.fileErrors, Now.ToString("yyyy.MM.dd hh:mm:ss"), True)
+                        Call mdlOption.WriterTXT(mdlПараметры.fileErrors, Now.ToString("yyyy.MM.dd HH:mm:ss"), True)
                         Call WriterTXT(mdlПараметры.fileErrors, tmpStr.ToString.ToUpper, True)
                         Call WriterTXT(mdlПараметры.fileErrors, "".PadLeft(30, " "), True)
                     End If
@@ -163,7 +165,7 @@ Partial Public Class frmContracts
                     ' 1.2
                     ' Если обрабатывается лесничество, то ошибки пишем в файл (предварительно записав в файл название лесничества в верхний регистр "РЯМСОЕ")
                     If Not isDirty Then
-                        Call WriterTXT(mdlПараметры.fileErrors, Now.ToString("yyyy.MM.dd hh:mm:ss"), True)
+                        Call WriterTXT(mdlПараметры.fileErrors, Now.ToString("yyyy.MM.dd HH:mm:ss"), True)
                         Call WriterTXT(mdlПараметры.fileErrors, tmpStr.ToString.ToUpper, True)
                         Call WriterTXT(mdlПараметры.fileErrors, "".PadLeft(30, " "), True)
                     End If
@@ -245,7 +247,9 @@ Partial Public Class frmContracts
                 Dim clsProcess() As System.Diagnostics.Process
                 clsProcess = System.Diagnostics.Process.GetProcessesByName("notepad")
                 For Each procNotepad As System.Diagnostics.Process In clsProcess
-                    procNotepad.Kill()
+                    If procNotepad.MainWindowTitle.IndexOf(Path.GetFileNameWithoutExtension(mdlПараметры.fileErrors), StringComparison.OrdinalIgnoreCase) >= 0 Then
+                        procNotepad.Kill()
+                    End If
                 Next
             End If
 
@@ -264,6 +268,9 @@ Partial Public Class frmContracts
                 ' Keys are the upper rows and values the rows that must not exceed them. For
                 ' example, row 110 = 50 with row 111 = 60 is reported.
                 For Each grRows In groups_Rows
+
+                    sumCol_30_Subject = 0
+                    sumCol_31_subject = 0
 
                     For stroki_iter As Integer = 0 To dtGrid.Rows.Count - 1
 
@@ -298,7 +305,7 @@ Partial Public Class frmContracts
                             ' 1.2
                             ' Если обрабатывается лесничество, то ошибки пишем в файл (предварительно записав в файл название лесничества в верхний регистр "РЯМСОЕ")
                             If Not isDirty Then
-                                Call mdlOption.WriterTXT(mdlПараметры.fileErrors, Now.ToString("yyyy.MM.dd hh:mm:ss"), True)
+                                Call mdlOption.WriterTXT(mdlПараметры.fileErrors, Now.ToString("yyyy.MM.dd HH:mm:ss"), True)
                                 Call WriterTXT(mdlПараметры.fileErrors, tmpStr.ToString.ToUpper, True)
                                 Call WriterTXT(mdlПараметры.fileErrors, "".PadLeft(30, " "), True)
                             End If
@@ -316,7 +323,7 @@ Partial Public Class frmContracts
                         ' 1.2
                         ' Если обрабатывается лесничество, то ошибки пишем в файл (предварительно записав в файл название лесничества в верхний регистр "РЯМСОЕ")
                         If Not isDirty Then
-                            Call mdlOption.WriterTXT(mdlПараметры.fileErrors, Now.ToString("yyyy.MM.dd hh:mm:ss"), True)
+                            Call mdlOption.WriterTXT(mdlПараметры.fileErrors, Now.ToString("yyyy.MM.dd HH:mm:ss"), True)
                             Call WriterTXT(mdlПараметры.fileErrors, tmpStr.ToString.ToUpper, True)
                             Call WriterTXT(mdlПараметры.fileErrors, "".PadLeft(30, " "), True)
                         End If
@@ -383,7 +390,7 @@ Partial Public Class frmContracts
                     ' 1.2
                     ' Если обрабатывается лесничество, то ошибки пишем в файл (предварительно записав в файл название лесничества в верхний регистр "РЯМСОЕ")
                     If Not isDirty Then
-                        Call mdlOption.WriterTXT(mdlПараметры.fileErrors, Now.ToString("yyyy.MM.dd hh:mm:ss"), True)
+                        Call mdlOption.WriterTXT(mdlПараметры.fileErrors, Now.ToString("yyyy.MM.dd HH:mm:ss"), True)
                         Call WriterTXT(mdlПараметры.fileErrors, tmpStr.ToString.ToUpper, True)
                         Call WriterTXT(mdlПараметры.fileErrors, "".PadLeft(30, " "), True)
                     End If
@@ -400,7 +407,7 @@ Partial Public Class frmContracts
                     ' 1.2
                     ' Если обрабатывается лесничество, то ошибки пишем в файл (предварительно записав в файл название лесничества в верхний регистр "РЯМСОЕ")
                     If Not isDirty Then
-                        Call mdlOption.WriterTXT(mdlПараметры.fileErrors, Now.ToString("yyyy.MM.dd hh:mm:ss"), True)
+                        Call mdlOption.WriterTXT(mdlПараметры.fileErrors, Now.ToString("yyyy.MM.dd HH:mm:ss"), True)
                         Call WriterTXT(mdlПараметры.fileErrors, tmpStr.ToString.ToUpper, True)
                         Call WriterTXT(mdlПараметры.fileErrors, "".PadLeft(30, " "), True)
                     End If
