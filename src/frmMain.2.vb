@@ -50,8 +50,9 @@ Partial Public Class frmMain
             End If
 
         Catch ex As System.Exception
+            MsgBox(ex.Message, vbOKOnly + vbExclamation, "Ошибки")
         Finally
-            ' Every exception in this handler ends it without a message. The cursor is still
+            ' Every exception in this handler ends it with a message. The cursor is still
             ' restored here.
             Me.Cursor = Cursors.Arrow
         End Try
@@ -193,15 +194,16 @@ Partial Public Class frmMain
                                            & "(Данные_15ГЛР AS D_15 INNER JOIN Словарь_Лесничеств AS SL ON " _
                                            & "(D_15.КодСубъектаРФ = SL.КодСубъектаРФ) AND (D_15.КодЛесничества = SL.КодЛесничества)) " _
                                            & "ON SP.КодВидыМероприятий = D_15.КодВидыМероприятий " _
-                                           & "WHERE ((([ОбъёмВыполнение]-[ОбъёмВыполнениеЛица])<0) AND ((SP.[Доступ])<>0));", db)
+                                           & "WHERE ((([ОбъёмВыполнение]-[ОбъёмВыполнениеЛица])<0) AND ((SP.[Доступ])<>0)) " _
+                                           & "ORDER BY SL.НаименованиеЛесничества, SP.КодСтроки;", db)
 
             Dim dr_15 As OleDbDataReader = cmd_15.ExecuteReader
 
-            ' When a log already exists, every running Notepad process is ended, whatever file it
-            ' shows.
+            ' When a log already exists, each running Notepad process whose window shows the log
+            ' file is ended.
             If File.Exists(fileErrors) Then
                 For Each pr_oldTXT As Process In Process.GetProcessesByName("notepad")
-                    pr_oldTXT.Kill()
+                    If pr_oldTXT.MainWindowTitle.Contains(Path.GetFileNameWithoutExtension(fileErrors)) Then pr_oldTXT.Kill()
                 Next
             End If
 
@@ -212,9 +214,9 @@ Partial Public Class frmMain
             isDirty = False
             While (dr_15.Read)
                 If isDirty = False Then
-                    ' The time stamp is written once, before the first error found. "hh" is a
-                    ' 12-hour hour, so 15:05:09 is written as 03:05:09.
-                    WriterTXT(fileErrors, Now.ToString("yyyy.MM.dd hh:mm:ss"), True)
+                    ' The time stamp is written once, before the first error found. "HH" is a
+                    ' 24-hour hour, so 15:05:09 is written as 15:05:09.
+                    WriterTXT(fileErrors, Now.ToString("yyyy.MM.dd HH:mm:ss"), True)
                 End If
 
                 ' A heading is written whenever the forestry name differs from the previous row's,
