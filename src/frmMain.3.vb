@@ -55,12 +55,12 @@ Partial Public Class frmMain
 
             myCmd2DB = New OleDb.OleDbCommand
 
-            ' Every process named notepad is ended, whatever file it has open, before the log is
-            ' written again.
+            ' Every notepad process whose window title shows the log file's name is ended before
+            ' the log is written again.
             If System.IO.File.Exists(fileErrors) Then
                 Dim processes As Process() = Process.GetProcessesByName("notepad")
                 For Each p As Process In processes
-                    p.Kill()
+                    If p.MainWindowTitle.Contains(System.IO.Path.GetFileNameWithoutExtension(fileErrors)) Then p.Kill()
                 Next
             End If
 
@@ -101,9 +101,11 @@ Partial Public Class frmMain
                 }
 
             Dim mySQL52() As String = {
-                "SELECT Sum(IIf([КодЦН]='43',[{0}],0)) AS 43, " &
+                "SELECT Sl.НаименованиеЛесничества, " &
+                "Sum(IIf([КодЦН]='43',[{0}],0)) AS 43, " &
                 "Sum(IIf([КодЦН]='{1}',[{0}],0)) AS 42 " &
-                "FROM Данные_1ГЛР " &
+                "FROM Данные_1ГЛР INNER JOIN Словарь_Лесничеств AS Sl ON (Данные_1ГЛР.КодЛесничества = Sl.КодЛесничества) AND (Данные_1ГЛР.КодСубъектаРФ = Sl.КодСубъектаРФ) " &
+                "GROUP BY Sl.НаименованиеЛесничества " &
                 "HAVING (((Sum(IIf([КодЦН]='43',[{0}],0))-Sum(IIf([КодЦН]='{1}',[{0}],0)))<0));",
                 "SELECT Sl.НаименованиеЛесничества, " &
                 "Sum(IIf([КодЦН]='43',[{0}],0)) AS 43, " &
@@ -217,7 +219,7 @@ Partial Public Class frmMain
             If System.IO.File.Exists(fileErrors) Then
                 Dim processes As Process() = Process.GetProcessesByName("notepad")
                 For Each p As Process In processes
-                    p.Kill()
+                    If p.MainWindowTitle.Contains(System.IO.Path.GetFileNameWithoutExtension(fileErrors)) Then p.Kill()
                 Next
             End If
 
