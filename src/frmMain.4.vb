@@ -71,11 +71,13 @@ Partial Public Class frmMain
                 {"120", "121"}, {"122", "123"}, {"124", "125"}, {"130", "131"}, {"132", "133"},
                 {"140", "141"}, {"142", "143"}, {"200", "201"}, {"300", "301"}}
             cmd = New OleDbCommand
-            ' If the log already exists, every process named notepad is killed, whatever file it
-            ' has open.
+            ' If the log already exists, every notepad process whose window title shows the log
+            ' file name is killed.
             If IO.File.Exists(fileErrors) Then
                 For Each prcss In Process.GetProcessesByName("notepad")
-                    prcss.Kill()
+                    If prcss.MainWindowTitle.IndexOf(IO.Path.GetFileNameWithoutExtension(fileErrors), StringComparison.OrdinalIgnoreCase) >= 0 Then
+                        prcss.Kill()
+                    End If
                 Next
             End If
             ' Only this write passes False; all later writes pass True. "-".PadLeft(30) gives 29
@@ -114,7 +116,7 @@ Partial Public Class frmMain
                     rdr = cmd.ExecuteReader
                     While rdr.Read
                         If Not isDirty Then
-                            WriterTXT(fileErrors, Now.ToString("yyyy.MM.dd hh:mm:ss"), True)
+                            WriterTXT(fileErrors, Now.ToString("yyyy.MM.dd HH:mm:ss"), True)
                         End If
                         If codeLes <> rdr(0).ToString Then
                             codeLes = rdr(0).ToString
@@ -150,7 +152,7 @@ Partial Public Class frmMain
                         rdr = cmd.ExecuteReader
                         While rdr.Read
                             If Not isDirty Then
-                                WriterTXT(fileErrors, Now.ToString("yyyy.MM.dd hh:mm:ss"), True)
+                                WriterTXT(fileErrors, Now.ToString("yyyy.MM.dd HH:mm:ss"), True)
                             End If
                             ' A heading is written only when the name differs from the last one
                             ' written.
@@ -187,7 +189,7 @@ Partial Public Class frmMain
                 rdr = cmd.ExecuteReader
                 While rdr.Read
                     If Not isDirty Then
-                        WriterTXT(fileErrors, Now.ToString("yyyy.MM.dd hh:mm:ss"), True)
+                        WriterTXT(fileErrors, Now.ToString("yyyy.MM.dd HH:mm:ss"), True)
                     End If
                     If codeLes <> rdr(0).ToString Then
                         codeLes = rdr(0).ToString
@@ -219,7 +221,7 @@ Partial Public Class frmMain
                 rdr = cmd.ExecuteReader
                 While rdr.Read
                     If Not isDirty Then
-                        WriterTXT(fileErrors, Now.ToString("yyyy.MM.dd hh:mm:ss"), True)
+                        WriterTXT(fileErrors, Now.ToString("yyyy.MM.dd HH:mm:ss"), True)
                     End If
                     If codeLes <> rdr(0).ToString Then
                         codeLes = rdr(0).ToString
@@ -250,7 +252,7 @@ Partial Public Class frmMain
                         rdr = cmd.ExecuteReader
                         While rdr.Read
                             If Not isDirty Then
-                                WriterTXT(fileErrors, Now.ToString("yyyy.MM.dd hh:mm:ss"), True)
+                                WriterTXT(fileErrors, Now.ToString("yyyy.MM.dd HH:mm:ss"), True)
                             End If
                             If codeLes <> rdr(0).ToString Then
                                 codeLes = rdr(0).ToString
@@ -287,7 +289,7 @@ Partial Public Class frmMain
                 rdr = cmd.ExecuteReader
                 While rdr.Read
                     If Not isDirty Then
-                        WriterTXT(fileErrors, Now.ToString("yyyy.MM.dd hh:mm:ss"), True)
+                        WriterTXT(fileErrors, Now.ToString("yyyy.MM.dd HH:mm:ss"), True)
                     End If
                     If codeLes <> rdr(0).ToString Then
                         codeLes = rdr(0).ToString
@@ -320,7 +322,7 @@ Partial Public Class frmMain
                 rdr = cmd.ExecuteReader
                 While rdr.Read
                     If Not isDirty Then
-                        WriterTXT(fileErrors, Now.ToString("yyyy.MM.dd hh:mm:ss"), True)
+                        WriterTXT(fileErrors, Now.ToString("yyyy.MM.dd HH:mm:ss"), True)
                     End If
                     If codeLes <> rdr(0).ToString Then
                         codeLes = rdr(0).ToString
