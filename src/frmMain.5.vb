@@ -49,13 +49,13 @@ Partial Public Class frmMain
             Dim rdrErr As OleDbDataReader
             Dim CountEntry As Integer
 
-            ' This closes every running Notepad process, not only one showing the log, and any
-            ' unsaved text in them is lost. It runs only when the log file already exists.
+            ' This closes running Notepad processes whose window title shows the log file name.
+            ' It runs only when the log file already exists.
             If IO.File.Exists(fileErrors) Then
                 Dim processes() As Process
                 processes = System.Diagnostics.Process.GetProcessesByName("notepad")
                 For Each proc In processes
-                    proc.Kill()
+                    If proc.MainWindowTitle.Contains(IO.Path.GetFileNameWithoutExtension(fileErrors)) Then proc.Kill()
                 Next
             End If
             ' "-".PadLeft(30) gives 29 spaces followed by one dash, 30 characters in all. This is
@@ -92,10 +92,10 @@ Partial Public Class frmMain
                     rdrErr = comErr.ExecuteReader
                     While rdrErr.Read
                         If Not isDirty Then
-                            ' "hh" is the 12-hour clock and no AM/PM is written, so 14:05 is
-                            ' logged as 02:05. The timestamp is written only once, before the
+                            ' "HH" is the 24-hour clock, so 14:05 is logged as 14:05.
+                            ' The timestamp is written only once, before the
                             ' first message of the run, because isDirty is then set.
-                            WriterTXT(fileErrors, Now.ToString("yyyy.MM.dd hh:mm:ss"), True)
+                            WriterTXT(fileErrors, Now.ToString("yyyy.MM.dd HH:mm:ss"), True)
                         End If
                         If lesName <> rdrErr.Item(0).ToString Then
                             lesName = rdrErr.Item(0).ToString
@@ -130,7 +130,7 @@ Partial Public Class frmMain
                 rdrErr.Close()
                 If CountEntry = 0 Then
                     If Not isDirty Then
-                        WriterTXT(fileErrors, Now.ToString("yyyy.MM.dd hh:mm:ss"), True)
+                        WriterTXT(fileErrors, Now.ToString("yyyy.MM.dd HH:mm:ss"), True)
                     End If
                     ' ToList()(0) throws if the cached Словарь_СубъектовРФ table has no row for
                     ' the selected region code.
@@ -178,7 +178,7 @@ Partial Public Class frmMain
                 While rdrErr.Read
                     '--------
                     If Not isDirty Then
-                        WriterTXT(fileErrors, Now.ToString("yyyy.MM.dd hh:mm:ss"), True)
+                        WriterTXT(fileErrors, Now.ToString("yyyy.MM.dd HH:mm:ss"), True)
                     End If
                     ' lesName holds the last header written, so a region or forestry name is
                     ' printed once above its consecutive messages. Region and forestry names share
@@ -214,7 +214,7 @@ Partial Public Class frmMain
                 While rdrErr.Read
                     '--------
                     If Not isDirty Then
-                        WriterTXT(fileErrors, Now.ToString("yyyy.MM.dd hh:mm:ss"), True)
+                        WriterTXT(fileErrors, Now.ToString("yyyy.MM.dd HH:mm:ss"), True)
                     End If
                     If lesName <> rdrErr.Item(0).ToString Then
                         lesName = rdrErr.Item(0).ToString
@@ -243,7 +243,7 @@ Partial Public Class frmMain
                 While rdrErr.Read
                     '--------
                     If Not isDirty Then
-                        WriterTXT(fileErrors, Now.ToString("yyyy.MM.dd hh:mm:ss"), True)
+                        WriterTXT(fileErrors, Now.ToString("yyyy.MM.dd HH:mm:ss"), True)
                     End If
                     If lesName <> rdrErr.Item(0).ToString Then
                         lesName = rdrErr.Item(0).ToString
@@ -272,7 +272,7 @@ Partial Public Class frmMain
                 While rdrErr.Read
                     '--------
                     If Not isDirty Then
-                        WriterTXT(fileErrors, Now.ToString("yyyy.MM.dd hh:mm:ss"), True)
+                        WriterTXT(fileErrors, Now.ToString("yyyy.MM.dd HH:mm:ss"), True)
                     End If
                     If lesName <> rdrErr.Item(0).ToString Then
                         lesName = rdrErr.Item(0).ToString
@@ -301,7 +301,7 @@ Partial Public Class frmMain
                 While rdrErr.Read
                     '--------
                     If Not isDirty Then
-                        WriterTXT(fileErrors, Now.ToString("yyyy.MM.dd hh:mm:ss"), True)
+                        WriterTXT(fileErrors, Now.ToString("yyyy.MM.dd HH:mm:ss"), True)
                     End If
                     If lesName <> rdrErr.Item(0).ToString Then
                         lesName = rdrErr.Item(0).ToString
@@ -330,7 +330,7 @@ Partial Public Class frmMain
             While rdrErr.Read
                 '--------
                 If Not isDirty Then
-                    WriterTXT(fileErrors, Now.ToString("yyyy.MM.dd hh:mm:ss"), True)
+                    WriterTXT(fileErrors, Now.ToString("yyyy.MM.dd HH:mm:ss"), True)
                 End If
                 If lesName <> rdrErr.Item(0).ToString Then
                     lesName = rdrErr.Item(0).ToString
@@ -361,7 +361,7 @@ Partial Public Class frmMain
                     ' Every later hit in this or another column is only counted.
                     If CountErrorsStr = 0 Then
                         If Not isDirty Then
-                            WriterTXT(fileErrors, Now.ToString("yyyy.MM.dd hh:mm:ss"), True)
+                            WriterTXT(fileErrors, Now.ToString("yyyy.MM.dd HH:mm:ss"), True)
                         End If
                         If lesName <> rdrErr.Item(0).ToString Then
                             lesName = rdrErr.Item(0).ToString
@@ -400,7 +400,7 @@ Partial Public Class frmMain
                 While rdrErr.Read
                     '--------
                     If Not isDirty Then
-                        WriterTXT(fileErrors, Now.ToString("yyyy.MM.dd hh:mm:ss"), True)
+                        WriterTXT(fileErrors, Now.ToString("yyyy.MM.dd HH:mm:ss"), True)
                     End If
                     If lesName <> rdrErr.Item(0).ToString Then
                         lesName = rdrErr.Item(0).ToString
@@ -430,7 +430,7 @@ Partial Public Class frmMain
                 While rdrErr.Read
                     '--------
                     If Not isDirty Then
-                        WriterTXT(fileErrors, Now.ToString("yyyy.MM.dd hh:mm:ss"), True)
+                        WriterTXT(fileErrors, Now.ToString("yyyy.MM.dd HH:mm:ss"), True)
                     End If
                     If lesName <> rdrErr.Item(0).ToString Then
                         lesName = rdrErr.Item(0).ToString
@@ -460,7 +460,7 @@ Partial Public Class frmMain
                 While rdrErr.Read
                     '--------
                     If Not isDirty Then
-                        WriterTXT(fileErrors, Now.ToString("yyyy.MM.dd hh:mm:ss"), True)
+                        WriterTXT(fileErrors, Now.ToString("yyyy.MM.dd HH:mm:ss"), True)
                     End If
                     If lesName <> rdrErr.Item(0).ToString Then
                         lesName = rdrErr.Item(0).ToString
@@ -490,7 +490,7 @@ Partial Public Class frmMain
                 While rdrErr.Read
                     '--------
                     If Not isDirty Then
-                        WriterTXT(fileErrors, Now.ToString("yyyy.MM.dd hh:mm:ss"), True)
+                        WriterTXT(fileErrors, Now.ToString("yyyy.MM.dd HH:mm:ss"), True)
                     End If
                     If lesName <> rdrErr.Item(0).ToString Then
                         lesName = rdrErr.Item(0).ToString
@@ -520,7 +520,7 @@ Partial Public Class frmMain
                 While rdrErr.Read
                     '--------
                     If Not isDirty Then
-                        WriterTXT(fileErrors, Now.ToString("yyyy.MM.dd hh:mm:ss"), True)
+                        WriterTXT(fileErrors, Now.ToString("yyyy.MM.dd HH:mm:ss"), True)
                     End If
                     If lesName <> rdrErr.Item(0).ToString Then
                         lesName = rdrErr.Item(0).ToString
@@ -546,7 +546,7 @@ Partial Public Class frmMain
             While rdrErr.Read
                 '--------
                 If Not isDirty Then
-                    WriterTXT(fileErrors, Now.ToString("yyyy.MM.dd hh:mm:ss"), True)
+                    WriterTXT(fileErrors, Now.ToString("yyyy.MM.dd HH:mm:ss"), True)
                 End If
                 If lesName <> rdrErr.Item(0).ToString Then
                     lesName = rdrErr.Item(0).ToString
