@@ -25,12 +25,14 @@ Partial Public Class frmMain
 
             '.3 закрываем блокнот, если он открыт
             If File.Exists(fileErrors) Then
-                ' Kills every running Notepad process, not only the one showing the error log, so
+                ' Kills the Notepad processes whose window title shows the error log file, so
                 ' the log file can be rewritten. This happens only when the log file already
                 ' exists.
                 Dim process() = System.Diagnostics.Process.GetProcessesByName("notepad")
                 For Each p In process
-                    p.Kill()
+                    If p.MainWindowTitle.Contains(Path.GetFileNameWithoutExtension(fileErrors)) Then
+                        p.Kill()
+                    End If
                 Next
             End If
             '/3
@@ -44,7 +46,7 @@ Partial Public Class frmMain
             '---------------
             While readerSQL.Read
                 If Not isDirty Then
-                    WriterTXT(fileErrors, Now.ToString("yyyy.MM.dd hh:mm:ss"), True)
+                    WriterTXT(fileErrors, Now.ToString("yyyy.MM.dd HH:mm:ss"), True)
                 End If
 
                 ' Rows are ordered by road type, not by forestry unit, so the same unit's heading
