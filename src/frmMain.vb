@@ -49,6 +49,7 @@ Partial Public Class frmMain
 
             If Not m_ПроверкаСуществНеобхПапок() Then
                 Me.Close()
+                Return
             End If
 
             If Not m_ВзятьИнфоВход(КодСубъекта, КодЛесничества) Then
@@ -223,7 +224,7 @@ Partial Public Class frmMain
             L_Отчёты.L_Форма_ГЛР()
 
         Catch ex As Exception
-
+            MsgBox(ex.Message, MsgBoxStyle.Exclamation, "Error")
         Finally
             ' Finally also runs after the early exit on "No", so the cursor is always restored.
             Me.Cursor = Cursors.Arrow
