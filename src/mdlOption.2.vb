@@ -127,10 +127,10 @@ Partial Module mdlOption
                         olCmd.ExecuteNonQuery()
                     End If
                 ElseIf номерГЛР_безООПТ="12" Then
-                    olCmd.CommandText = "Select Count(D1.КодСубъектаРФ) As кол From Данные_12ГЛР As D1 WHERE ((D1.КодСЛ)<>'05' and (D1.КодСЛ)<'50') AND ((D1.КодСубъектаРФ)=?);"
+                    olCmd.CommandText = "Select Count(D1.КодСубъектаРФ) As кол From Данные_12ГЛР As D1 WHERE ((D1.КодСЛ)='05' or (D1.КодСЛ)>='50') AND ((D1.КодСубъектаРФ)=?);"
                     Dim количество As Integer = olCmd.ExecuteScalar() 'если есть уже записи в этом субъекте
                     If количество <> 0 Then
-                        olCmd.CommandText = "DELETE * FROM Данные_12ГЛР_суб  WHERE (((КодСЛ) IN ('05', '50', '51', '52', '53', '54', '55', '56', '57', '58', '59', '60', '61', '62', '63')) AND ((КодСубъектаРФ)=?));"
+                        olCmd.CommandText = "DELETE * FROM Данные_12ГЛР_суб  WHERE (((КодСЛ)='05' or (КодСЛ)>='50') AND ((КодСубъектаРФ)=?));"
                         olCmd.ExecuteNonQuery()
                         olCmd.CommandText = "INSERT INTO  Данные_12ГЛР_суб ( КодСубъектаРФ, " & _
                             " КодСЛ, " & _
