@@ -146,11 +146,12 @@ Partial Module mdlOption
                                 ' other rows are replaced. The IIf always adds the district filter
                                 ' here, because this branch requires codeLesn <> "*".
                                 cmdImport.CommandText = "delete * FROM Данные_13ГЛР " _
-                                    & " WHERE  (((Данные_13ГЛР.КодЛесКультуры) not In ('130','230','330','500','510','520','530')) " & IIf(codeLesn = "*", "", " AND КодЛесничества = ?") & ");"
+                                    & " WHERE  (((Данные_13ГЛР.КодЛесКультуры) not In ('130','230','330','500','510','520','530')) AND КодСубъектаРФ = ?" & IIf(codeLesn = "*", "", " AND КодЛесничества = ?") & ");"
                                 ' OLE DB binds "?" by position, so the parameter name is not used.
+                                cmdImport.Parameters.AddWithValue("КодСубъектаРФ", codeSub)
                                 cmdImport.Parameters.AddWithValue("КодЛесничества", codeLesn)
                                 cmdImport.ExecuteNonQuery()
-                                ' The INSERT has no placeholder, so the leftover parameter must be
+                                ' The INSERT has no placeholder, so the leftover parameters must be
                                 ' removed first.
                                 cmdImport.Parameters.Clear()
 
@@ -161,12 +162,14 @@ Partial Module mdlOption
 
                             Else
 
-                                ' This delete has no subject filter, so it clears every row except
-                                ' the listed codes. Code 160 is kept here because the all-region
+                                ' This delete clears the chosen subject's rows except the listed
+                                ' codes. Code 160 is kept here because the all-region
                                 ' query never re-inserts it.
                                 cmdImport.CommandText = "delete * FROM Данные_13ГЛР_суб " _
-                                    & " WHERE  (((Данные_13ГЛР_суб.КодЛесКультуры) not In ('130','160','230','330','500','510','520','530')));"
+                                    & " WHERE  (((Данные_13ГЛР_суб.КодЛесКультуры) not In ('130','160','230','330','500','510','520','530')) AND КодСубъектаРФ = ?);"
+                                cmdImport.Parameters.AddWithValue("КодСубъектаРФ", codeSub)
                                 cmdImport.ExecuteNonQuery()
+                                cmdImport.Parameters.Clear()
 
                                 cmdImport.CommandText = String.Format("INSERT INTO Данные_13ГЛР_суб " & sqlSelect)
                                 cmdImport.ExecuteNonQuery()
