@@ -31,7 +31,7 @@ Partial Module mdlOption
 
         Dim dictSubRF As New Dictionary(Of String, String) From {
             {"1", "SELECT SS.КодСубъектаРФ, SKL.КодЦН, D1.ОбщаяПлощадьЛесов, D1.ЛЗПокрытые, D1.ЛЗПокрытыеЛесКультуры, D1.ЛЗННесомкнувшиеся, D1.ЛЗНПитомники, D1.ЛЗНРедины, D1.ЛЗВГари, D1.ЛЗВПогибшие, D1.ЛЗВВырубки, D1.ЛЗВПрогалины, D1.ЛЗВЛесовосстановлениеИтого, D1.ЛЗВсего, D1.НЗПашни, D1.НЗСенокосы, D1.НЗПастбища, D1.НЗВоды, D1.НЗСады, D1.НЗДороги, D1.НЗУсадьбы, D1.НЗБолота, D1.НЗПески, D1.НЗЛедники, D1.НЗПрочие, D1.НЗВсего FROM (Данные_1ГЛР_ppp_lesfond AS D1 INNER JOIN Словарь_СубъектовРФ AS SS ON D1.НаименованиеСубъектаРФ = SS.НаименованиеСубъектаРФ) INNER JOIN Сп_ЦелевоеНазначение_1 AS SKL ON D1.НаименованиеЦН = SKL.Наименование;"},
-           {"12", "SELECT SS.КодСубъектаРФ, SKL.КодСЛ, D12.ЛЗВГари, D12.ЛЗВПогибшие, D12.ЛЗВВырубки, D12.ЛЗВПрогалины, D12.ЛЗВЛесовосстановлениеИтого, D12.НЗБолота, D12.НЗПески, D12.НЗПрочие, D12.НЗИтого FROM ((Данные_12ГЛР_ppp_lesfond AS D12 INNER JOIN Словарь_СубъектовРФ AS SS ON D12.НаименованиеСубъектаРФ = SS.НаименованиеСубъектаРФ) INNER JOIN Словарь_Лесничеств AS SL ON (SS.КодСубъектаРФ = SL.КодСубъектаРФ) AND (D12.НаименованиеЛесничества = SL.НаименованиеЛесничества)) INNER JOIN Сп_СпособЛВ_12 AS SKL ON D12.НаименованиеСЛ = SKL.Наименование;"}
+           {"12", "SELECT SS.КодСубъектаРФ, SKL.КодСЛ, D12.ЛЗВГари, D12.ЛЗВПогибшие, D12.ЛЗВВырубки, D12.ЛЗВПрогалины, D12.ЛЗВЛесовосстановлениеИтого, D12.НЗБолота, D12.НЗПески, D12.НЗПрочие, D12.НЗИтого FROM (Данные_12ГЛР_ppp_lesfond AS D12 INNER JOIN Словарь_СубъектовРФ AS SS ON D12.НаименованиеСубъектаРФ = SS.НаименованиеСубъектаРФ) INNER JOIN Сп_СпособЛВ_12 AS SKL ON D12.НаименованиеСЛ = SKL.Наименование;"}
         }
 
         ' Each fragment leaves one parenthesis open; the caller must append ");" to close it. Rows
@@ -48,13 +48,14 @@ Partial Module mdlOption
 
         Try
             Try
-                ' EndsWith is case-sensitive here, so ".xlsx" and ".XLS" files are not picked up.
-                Dim StrArr As List(Of String) = Directory.EnumerateFiles(Application.StartupPath & "\Загрузка").Select(Function(file) file).Where(Function(file) file.ToString.EndsWith(".xls")).ToList
+                ' EndsWith ignores case here, so ".xls" and ".xlsx" files are both picked up.
+                Dim StrArr As List(Of String) = Directory.EnumerateFiles(Application.StartupPath & "\Загрузка").Select(Function(file) file).Where(Function(file) file.ToString.EndsWith(".xls", StringComparison.OrdinalIgnoreCase) OrElse file.ToString.EndsWith(".xlsx", StringComparison.OrdinalIgnoreCase)).ToList
 
-                ' Finally still runs, so the user sees the no-files message, and a protocol left
-                ' from an earlier run is opened if it exists.
+                ' Finally still runs and opens the protocol, which now holds the no-files
+                ' message.
                 If StrArr.Count = 0 Then
                     errorMessage = "В папке Загрузка нет файла для импорта."
+                    WriterTXT(fileProtocol, errorMessage, False)
                     Exit Sub
                 End If
 
@@ -148,10 +149,11 @@ Partial Module mdlOption
                                     rowIndex = 0 : recCount = dsImport.Tables(nameTable).Rows.Count
                                     If codeLesn <> "*" Then
                                         dictLESN.TryGetValue(номерГЛР_безООПТ, myInsertSQL_)
-                                        ' In this branch codeLesn is never "*", so the district
-                                        ' condition is always appended, followed by the closing
-                                        ' ");". OleDb binds "?" by position.
-                                        cmdJet.CommandText = String.Format("delete * FROM Данные_{0}ГЛР {1}" & IIf(codeLesn = "*", "", " AND КодЛесничества = ?") & ");", номерГЛР_безООПТ, myInsertSQL_)
+                                        ' In this branch codeLesn is never "*", so the subject and
+                                        ' district conditions are always appended, followed by the
+                                        ' closing ");". OleDb binds "?" by position.
+                                        cmdJet.CommandText = String.Format("delete * FROM Данные_{0}ГЛР {1}" & IIf(codeLesn = "*", "", " AND КодСубъектаРФ = ? AND КодЛесничества = ?") & ");", номерГЛР_безООПТ, myInsertSQL_)
+                                        cmdJet.Parameters.AddWithValue("?", codeSub)
                                         cmdJet.Parameters.AddWithValue("?", codeLesn)
                                         cmdJet.ExecuteNonQuery() 'удаляем выделенное лесничество
                                         ' The INSERT has no placeholder, so the parameter is
@@ -162,10 +164,12 @@ Partial Module mdlOption
                                     Else
                                         dictSUB.TryGetValue(номерГЛР_безООПТ, myInsertSQL_)
                                         ' Here codeLesn is "*", so the IIf adds nothing. The WHERE
-                                        ' has no subject condition, so every row outside the kept
-                                        ' codes is removed.
-                                        cmdJet.CommandText = String.Format("delete * FROM Данные_{0}ГЛР_суб {1}" & IIf(codeLesn = "*", "", " And КодЛесничества ='" & codeLesn & "'") & ");", номерГЛР_безООПТ, myInsertSQL_)
+                                        ' has a subject condition, so only this subject's rows
+                                        ' outside the kept codes are removed.
+                                        cmdJet.CommandText = String.Format("delete * FROM Данные_{0}ГЛР_суб {1} AND КодСубъектаРФ = ?" & IIf(codeLesn = "*", "", " And КодЛесничества ='" & codeLesn & "'") & ");", номерГЛР_безООПТ, myInsertSQL_)
+                                        cmdJet.Parameters.AddWithValue("?", codeSub)
                                         cmdJet.ExecuteNonQuery()
+                                        cmdJet.Parameters.Clear()
                                         cmdJet.CommandText = String.Format("INSERT INTO Данные_{0}ГЛР_суб " & myInsertSQL__, номерГЛР_безООПТ) 'загружаем
                                         cmdJet.ExecuteNonQuery()
                                     End If
