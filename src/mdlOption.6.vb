@@ -4,8 +4,8 @@ Partial Module mdlOption
     Sub ИмпортБД(ByVal codeSub As String, codeLesn As String)
         Dim isError As Boolean = False
         Dim strError As String = ""
-        ' The list is built once before the file loop and only grows. A table added for one file
-        ' is also read for the files after it.
+        ' The list is built once before the file loop. A table added for one file is also read
+        ' for the files after it, except the "суб" tables, which are dropped for a forestry file.
         Dim TableArrA As New List(Of String) From {"Данные_" + номерГЛР_безООПТ + "ГЛР"}
         Dim codeSubBD As String = ""
         Dim codeLesBD As String = ""
@@ -42,8 +42,7 @@ Partial Module mdlOption
                     Exit Sub
                 End If
 
-                ' The check also sets codeLesBD and version_Imp for this file and may set isSub to
-                ' True.
+                ' The check also sets codeLesBD, version_Imp and isSub for this file.
                 strError = ПроверкаБД(nameBaseDB, codeSub, codeLesBD, version_Imp)
 
                 ' A file that fails the check is logged and skipped, and the next file is tried.
@@ -59,6 +58,10 @@ Partial Module mdlOption
                     If номерГЛР = "1" And Not TableArrA.Contains("Данные_1ГЛР_суб") Then TableArrA.Add("Данные_1ГЛР_суб")
                     If номерГЛР = "12" And Not TableArrA.Contains("Данные_12ГЛР_суб") Then TableArrA.Add("Данные_12ГЛР_суб")
                     If номерГЛР = "13" And Not TableArrA.Contains("Данные_13ГЛР_суб") Then TableArrA.Add("Данные_13ГЛР_суб")
+                Else
+                    TableArrA.Remove("Данные_1ГЛР_суб")
+                    TableArrA.Remove("Данные_12ГЛР_суб")
+                    TableArrA.Remove("Данные_13ГЛР_суб")
                 End If
                 Using conn_Imp As New OleDbConnection(String.Format(strConnBD, nameBaseDB))
                     conn_Imp.Open()
@@ -169,7 +172,7 @@ Partial Module mdlOption
                                             ' A null date gives empty text and is sent as DBNull.
                                             .Parameters.AddWithValue(Col2.Item(s), IIf(ds_imp.Tables(nmTable).Rows(zap).Item(Col1(s)).ToString = "", DBNull.Value, ds_imp.Tables(nmTable).Rows(zap).Item(Col1(s))))
                                         ElseIf ds_imp.Tables(nmTable).Columns(Col1(s)).DataType.ToString = "System.Int32" Or ds_imp.Tables(nmTable).Columns(Col1(s)).DataType.ToString = "System.Decimal" Then
-                                            .Parameters.AddWithValue(Col2(s), (IIf(ds_imp.Tables(nmTable).Rows(zap).Item(Col1(s)).ToString = "", DBNull.Value, ds_imp.Tables(nmTable).Rows(zap).Item(Col1(s)))).ToString)
+                                            .Parameters.AddWithValue(Col2(s), IIf(ds_imp.Tables(nmTable).Rows(zap).Item(Col1(s)).ToString = "", DBNull.Value, ds_imp.Tables(nmTable).Rows(zap).Item(Col1(s)).ToString))
                                         ElseIf ds_imp.Tables(nmTable).Columns(Col1(s)).DataType.ToString = "System.Boolean" Then
                                             ' An empty boolean is stored as False.
                                             .Parameters.AddWithValue(Col2.Item(s), IIf(ds_imp.Tables(nmTable).Rows(zap).Item(Col1(s)).ToString = "", False, ds_imp.Tables(nmTable).Rows(zap).Item(Col1(s))))
@@ -188,6 +191,7 @@ Partial Module mdlOption
                     ' Exit Sub skips the remaining files, and Finally still shows the summary and
                     ' opens the protocol.
                     txn.Rollback()
+                    conn_Get.Close()
                     strError = "Ошибки во время импорта: " & ex.Message
                     WriterTXT(fileProtocol, strError, True)
                     MsgBox("Ошибка Импорта базы " + номерГЛР + "-ГЛР: " + vbNewLine + ex.Message, MsgBoxStyle.Exclamation, "Oшибка")
@@ -289,9 +293,11 @@ Partial Module mdlOption
 
 
                 ' Forestry code "*" marks a region-level file and enables the "суб" tables in
-                ' ИмпортБД. The flag is never set back to False here.
+                ' ИмпортБД. Any other code sets the flag back to False.
                 If cdLes = "*" Then
                     isSub = True
+                Else
+                    isSub = False
                 End If
 
                 Return ""
