@@ -119,7 +119,7 @@ Partial Module mdlOption
         Do
             lineTXT = objReader.ReadLine()
 
-            ReaderTXT.Add(lineTXT)
+            If lineTXT IsNot Nothing Then ReaderTXT.Add(lineTXT)
         Loop While Not lineTXT Is Nothing
         objReader.Close()
     End Function
@@ -383,7 +383,12 @@ Partial Module mdlOption
         Dim fileLength As Integer = BitConverter.ToInt32(namePostBession, 0)
 
         namePostBession = New Byte(fileLength) {}
-        zipStream.Read(namePostBession, 0, fileLength)
+        Dim readTotal As Integer = 0
+        Do While readTotal < fileLength
+            Dim readCount As Integer = zipStream.Read(namePostBession, readTotal, fileLength - readTotal)
+            If readCount = 0 Then Exit Do
+            readTotal += readCount
+        Loop
 
         Dim basePath As String = If(String.IsNullOrEmpty(sDir), Directory.GetCurrentDirectory(), Path.GetFullPath(sDir))
         Dim basePrefix As String = If(basePath.EndsWith(Path.DirectorySeparatorChar.ToString()), basePath, basePath & Path.DirectorySeparatorChar)
