@@ -76,17 +76,18 @@ Partial Module mdlOption
             End Using
 
         Catch ex As Exception
+            MsgBox(ex.Message, MsgBoxStyle.Exclamation)
         End Try
     End Sub
 
     Public Function deleteFileTXT(nameFile As String) As Boolean
         Try
             If File.Exists(nameFile) Then
-                ' Every running process named notepad is ended, not only one showing this file.
+                ' Only a notepad process whose window title shows this file name is ended.
                 Dim strProcess() As System.Diagnostics.Process = System.Diagnostics.Process.GetProcessesByName("notepad")
                 Dim prcs As System.Diagnostics.Process
                 For Each prcs In strProcess
-                    prcs.Kill()
+                    If prcs.MainWindowTitle.Contains(Path.GetFileNameWithoutExtension(nameFile)) Then prcs.Kill()
                 Next
                 File.Delete(nameFile)
             End If
@@ -209,51 +210,52 @@ Partial Module mdlOption
                     Dim strODBCconnect As String = "Provider=Microsoft.Jet.OLEDB.4.0;Data Source=" &
                             opFD.FileName & ";Extended Properties=""Excel 8.0;HDR=YES;"""
 
-                    Dim ObjCn As New OleDbConnection(strODBCconnect)
-                    ObjCn.Open()
+                    Using ObjCn As New OleDbConnection(strODBCconnect)
+                        ObjCn.Open()
 
-                    Dim sTable As String
-                    Dim sDestTable As String
-                    Dim strColumns As String
-                    For Each kvp As KeyValuePair(Of String, String) In dictTable
-                        sTable = "[" & kvp.Value & "$]"
-                        sDestTable = kvp.Value & ""
-                        strColumns = GetColumns(kvp.Key)
-                        cm.CommandText = "DELETE * FROM " & sDestTable
+                        Dim sTable As String
+                        Dim sDestTable As String
+                        Dim strColumns As String
+                        For Each kvp As KeyValuePair(Of String, String) In dictTable
+                            sTable = "[" & kvp.Value & "$]"
+                            sDestTable = kvp.Value & ""
+                            strColumns = GetColumns(kvp.Key)
+                            cm.CommandText = "DELETE * FROM " & sDestTable
+                            cm.ExecuteNonQuery()
+
+                            Dim objCmd = New OleDbCommand("SELECT " & strColumns & " FROM " & sTable, ObjCn)
+
+                            Dim dt As New DataTable
+                            Dim daLoad As New OleDbDataAdapter(objCmd)
+                            daLoad.Fill(dt)
+                            Dim strValues As String
+                            Dim strInsertInto As String
+                            For Each row As DataRow In dt.Rows
+                                strValues = ""
+                                For iV As Integer = 0 To dt.Columns.Count - 1
+                                    ' Empty cells in columns whose name contains "Дата" become NULL.
+                                    ' Every other value is inserted as a quoted string with single
+                                    ' quotes doubled.
+                                    strValues += IIf(dt.Columns(iV).ColumnName.ToString().Contains("Дата") And row(iV).ToString() = "", ", NULL", ",'" & row(iV).ToString().Replace("'", "''") & "'")
+                                Next
+                                strInsertInto = String.Format("INSERT INTO {0} ({1}) VALUES ({2})", sDestTable, strColumns, strValues.Substring(1))
+                                cm.CommandText = String.Format("INSERT INTO {0} ({1}) VALUES ({2})", sDestTable, strColumns, strValues.Substring(1))
+                                cm.ExecuteNonQuery()
+                            Next
+                        Next
+
+                        ' The log keeps only the latest import. The full file path goes into the
+                        ' Статус column.
+                        cm.CommandText = "DELETE * FROM Журнал_Загрузки_Словарей;"
+                        cm.ExecuteNonQuery()
+                        cm.CommandText = "INSERT INTO Журнал_Загрузки_Словарей (Имя_Файла, Дата_Загрузки, Статус) VALUES('" &
+                                    Path.GetFileName(opFD.FileName).Replace("'", "''") & "', '" & Format(Now, "yyyy.MM.dd HH:mm") & "', '" & opFD.FileName.Replace("'", "''") & "')"
                         cm.ExecuteNonQuery()
 
-                        Dim objCmd = New OleDbCommand("SELECT " & strColumns & " FROM " & sTable, ObjCn)
+                        myTrans.Commit()
 
-                        Dim dt As New DataTable
-                        Dim daLoad As New OleDbDataAdapter(objCmd)
-                        daLoad.Fill(dt)
-                        Dim strValues As String
-                        Dim strInsertInto As String
-                        For Each row As DataRow In dt.Rows
-                            strValues = ""
-                            For iV As Integer = 0 To dt.Columns.Count - 1
-                                ' Empty cells in columns whose name contains "Дата" become NULL.
-                                ' Every other value is inserted as a quoted string with single
-                                ' quotes doubled.
-                                strValues += IIf(dt.Columns(iV).ColumnName.ToString().Contains("Дата") And row(iV).ToString() = "", ", NULL", ",'" & row(iV).ToString().Replace("'", "''") & "'")
-                            Next
-                            strInsertInto = String.Format("INSERT INTO {0} ({1}) VALUES ({2})", sDestTable, strColumns, strValues.Substring(1))
-                            cm.CommandText = String.Format("INSERT INTO {0} ({1}) VALUES ({2})", sDestTable, strColumns, strValues.Substring(1))
-                            cm.ExecuteNonQuery()
-                        Next
-                    Next
-
-                    ' The log keeps only the latest import. The full file path goes into the
-                    ' Статус column.
-                    cm.CommandText = "DELETE * FROM Журнал_Загрузки_Словарей;"
-                    cm.ExecuteNonQuery()
-                    cm.CommandText = "INSERT INTO Журнал_Загрузки_Словарей (Имя_Файла, Дата_Загрузки, Статус) VALUES('" &
-                                Path.GetFileName(opFD.FileName).Replace("'", "''") & "', '" & Format(Now, "yyyy.MM.dd HH:mm") & "', '" & opFD.FileName.Replace("'", "''") & "')"
-                    cm.ExecuteNonQuery()
-
-                    myTrans.Commit()
-
-                    ObjCn.Close()
+                        ObjCn.Close()
+                    End Using
 
                 Catch ex As Exception
                     myTrans.Rollback()
@@ -368,6 +370,7 @@ Partial Module mdlOption
                 Next
 
                 cm.CommandText = String.Format("UPDATE Версия SET ООПТ={0}", IIf(mode, "True", "False"))
+                cm.ExecuteNonQuery()
 
                 cn.Close()
             End Using
@@ -431,6 +434,8 @@ Partial Module mdlOption
 
         Using cn As New System.Data.OleDb.OleDbConnection(String.Format(strConnBD, strBD))
             cn.Open()
+            Dim trans As OleDbTransaction = Nothing
+            Dim dr As OleDb.OleDbDataReader = Nothing
 
             Try
 
@@ -445,11 +450,14 @@ Partial Module mdlOption
                 ' stopped before the DROP.
                 cm.ExecuteNonQuery()
 
+                trans = cn.BeginTransaction()
+                cm.Transaction = trans
+                cm2.Transaction = trans
+
                 'Удаляем все строки, у которых КодВидыМероприятий – 11600, 10200,10400,10600,10700,10300 или 10500
                 cm.CommandText = "DELETE * FROM Данные_16ГЛР WHERE ((Данные_16ГЛР.КодВидыМероприятий) IN ('11600','10200','10400','10600','10700','10300','10500'))"
                 cm.ExecuteNonQuery()
 
-                Dim dr As OleDb.OleDbDataReader
                 For Each kvp As KeyValuePair(Of String, String) In dict_10gr
                     ' Example: for one subject and forestry, a 10200 row with ОбъёмУстан 5 and a
                     ' 10400 row with 3 become a single 10200 row with 8.
@@ -469,9 +477,9 @@ Partial Module mdlOption
                         cm.CommandText = String.Format("INSERT INTO Данные_16ГЛР (ОбъёмУстан, ОбъёмВыполнение, ОбъёмВыполнениеЛица  " &
                                                        ", КодСубъектаРФ , КодЛесничества   , КодВидыМероприятий )  " &
                                                        "VALUES ({0},{1},{2},'{3}','{4}','{5}') ",
-                                                       Replace(dr.GetValue(2), ",", "."),
-                                                       Replace(dr.GetValue(3), ",", "."),
-                                                       Replace(dr.GetValue(4), ",", "."),
+                                                       m_ЧислоSQL(dr.GetValue(2)),
+                                                       m_ЧислоSQL(dr.GetValue(3)),
+                                                       m_ЧислоSQL(dr.GetValue(4)),
                                                        dr.GetValue(0).ToString().Replace("'", "''"), dr.GetValue(1).ToString().Replace("'", "''"), kvp.Key)
                         cm.ExecuteNonQuery()
                     End While
@@ -479,10 +487,18 @@ Partial Module mdlOption
                     dr.Close()
                 Next
 
+                trans.Commit()
+                trans = Nothing
                 cm.CommandText = "DROP  TABLE  Данные_16ГЛР2 "
                 cm.ExecuteNonQuery()
 
             Catch ex As Exception
+                If dr IsNot Nothing AndAlso Not dr.IsClosed Then dr.Close()
+                If trans IsNot Nothing Then
+                    trans.Rollback()
+                    Dim cmDrop As New System.Data.OleDb.OleDbCommand("DROP  TABLE  Данные_16ГЛР2 ", cn)
+                    cmDrop.ExecuteNonQuery()
+                End If
                 MsgBox(ex.Message, MsgBoxStyle.Exclamation, "Error")
                 MsgBox("Что-то пошло не так при пересчете значений строк", MsgBoxStyle.Exclamation, "Ошибка в данных")
             Finally
@@ -490,6 +506,11 @@ Partial Module mdlOption
             End Try
         End Using
     End Sub
+
+    Private Function m_ЧислоSQL(v As Object) As String
+        If IsDBNull(v) Then Return "NULL"
+        Return Replace(v.ToString(), ",", ".")
+    End Function
 
 #End Region
 

@@ -26,6 +26,12 @@ Namespace Global.System.Data.OleDb
             End Get
         End Property
 
+        Public ReadOnly Property IsClosed As Boolean
+            Get
+                Return Inner.IsClosed
+            End Get
+        End Property
+
         Public Function Read() As Boolean
             Return Inner.Read()
         End Function
