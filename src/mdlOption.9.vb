@@ -229,7 +229,7 @@ Partial Module mdlOption
             Catch ex As Exception
                 ' All recalculation steps are undone together. The caller gets no sign of failure
                 ' beyond this message.
-                tran.Rollback()
+                If tran.Connection IsNot Nothing Then tran.Rollback()
                 MsgBox("Что-то пошло не так при пересчет итоговых значений", MsgBoxStyle.Exclamation, "Ошибка в данных")
             Finally
                 currentConnection.Close()

@@ -40,11 +40,11 @@ Namespace Global.System.Data.OleDb
         End Sub
 
         Public Function BeginTransaction() As OleDbTransaction
-            Return New OleDbTransaction(Inner.BeginTransaction())
+            Return New OleDbTransaction(Me, Inner.BeginTransaction())
         End Function
 
         Public Function BeginTransaction(isolationLevel As IsolationLevel) As OleDbTransaction
-            Return New OleDbTransaction(Inner.BeginTransaction(isolationLevel))
+            Return New OleDbTransaction(Me, Inner.BeginTransaction(isolationLevel))
         End Function
 
         ''' <summary>

@@ -5,10 +5,19 @@ Imports Mono.Data.Sqlite
 Namespace Global.System.Data.OleDb
     Public Class OleDbTransaction
         Private ReadOnly Inner As SqliteTransaction
+        Private ReadOnly Owner As OleDbConnection
 
-        Friend Sub New(inner As SqliteTransaction)
+        Friend Sub New(owner As OleDbConnection, inner As SqliteTransaction)
+            Me.Owner = owner
             Me.Inner = inner
         End Sub
+
+        ''' <summary>The connection, or Nothing once the transaction is committed or rolled back.</summary>
+        Public ReadOnly Property Connection As OleDbConnection
+            Get
+                Return If(Inner.Connection Is Nothing, Nothing, Owner)
+            End Get
+        End Property
 
         Public Sub Commit()
             Inner.Commit()
