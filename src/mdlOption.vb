@@ -136,6 +136,7 @@ Partial Module mdlOption
             mdlПараметры.strBD = String.Format("{0}\БД_{1}_ГЛР{2}{3}_{4}.mdb", Application.StartupPath, mdlПараметры.номерГЛР_безООПТ, mdlПараметры.дефис_ООПТ, mdlПараметры.ООПТ_МО_Или_Нет, mdlПараметры.appVersion)
             Return True
         Catch ex As Exception
+            MsgBox(ex.Message, MsgBoxStyle.Exclamation, "Ошибка")
             Return False
         End Try
     End Function
