@@ -60,12 +60,11 @@ Partial Module mdlOption
             '01.01.2010 -----Начало
             listFiles = Directory.EnumerateFiles(Application.StartupPath & "\Загрузка").Select(Function(file) file).Where(Function(file) file.ToString.EndsWith(".xls")).ToList
 
-            ' Finally still runs after this exit. It shows the "not loaded" message and opens any
-            ' protocol file left from an earlier run, because the protocol has not been rewritten
-            ' yet.
+            ' Finally still runs after this exit. It shows the "not loaded" message and opens the
+            ' protocol, which is rewritten here with the reason.
             If listFiles.Count = 0 Then
                 errMsg = "В папке Загрузка нет файла для импорта."
-
+                WriterTXT(fileProtocol, errMsg, False)
                 Exit Sub
             End If
 
@@ -176,7 +175,8 @@ Partial Module mdlOption
                                     ' КодСЛ is compared as text, so codes must be two digits for <
                                     ' '50' to act numerically. For example, '07' is deleted, while
                                     ' '05' and '51' are kept.
-                                    cmdTrans.CommandText = "delete * FROM Данные_12ГЛР  WHERE (((Данные_12ГЛР.КодСЛ)<>'05' and (Данные_12ГЛР.КодСЛ)<'50')" & IIf(codeLesn = "*", "", " AND КодЛесничества = ?") & ");"
+                                    cmdTrans.CommandText = "delete * FROM Данные_12ГЛР  WHERE (((Данные_12ГЛР.КодСЛ)<>'05' and (Данные_12ГЛР.КодСЛ)<'50') AND КодСубъектаРФ = ?" & IIf(codeLesn = "*", "", " AND КодЛесничества = ?") & ");"
+                                    cmdTrans.Parameters.AddWithValue("КодСубъектаРФ", codeSub)
                                     cmdTrans.Parameters.AddWithValue("КодЛесничества", codeLesn)
                                     cmdTrans.ExecuteNonQuery() 'удаляем строки.
                                     cmdTrans.Parameters.Clear()
@@ -187,10 +187,12 @@ Partial Module mdlOption
                                 Else
 
                                     ' The IIf always yields "" here because this branch runs only
-                                    ' for "*". So rows are matched on КодСЛ alone, across every
-                                    ' subject.
-                                    cmdTrans.CommandText = "delete * FROM Данные_12ГЛР_суб WHERE (((Данные_12ГЛР_суб.КодСЛ)<>'05' and (Данные_12ГЛР_суб.КодСЛ)<'50')" & IIf(codeLesn = "*", "", " And КодЛесничества ='" & codeLesn & "'") & ");"
+                                    ' for "*". So rows are matched on КодСЛ and the subject
+                                    ' code.
+                                    cmdTrans.CommandText = "delete * FROM Данные_12ГЛР_суб WHERE (((Данные_12ГЛР_суб.КодСЛ)<>'05' and (Данные_12ГЛР_суб.КодСЛ)<'50') AND КодСубъектаРФ = ?" & IIf(codeLesn = "*", "", " And КодЛесничества ='" & codeLesn & "'") & ");"
+                                    cmdTrans.Parameters.AddWithValue("КодСубъектаРФ", codeSub)
                                     cmdTrans.ExecuteNonQuery() 'удаляем строки.
+                                    cmdTrans.Parameters.Clear()
                                     cmdTrans.CommandText = String.Format("INSERT INTO Данные_12ГЛР_суб " & MultiQuery)
                                     cmdTrans.ExecuteNonQuery() 'добавляем строки
                                 End If
