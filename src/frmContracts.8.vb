@@ -179,7 +179,7 @@ Partial Public Class frmContracts
             If File.Exists(fileErrors) Then
                 Dim proc As Process() = Process.GetProcessesByName("notepad")
                 For Each p As Process In proc
-                    p.Kill()
+                    If p.MainWindowTitle.Contains(IO.Path.GetFileNameWithoutExtension(fileErrors)) Then p.Kill()
                 Next
             End If
             WriterTXT(fileErrors, "-".PadLeft(30), False)

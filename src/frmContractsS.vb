@@ -381,10 +381,10 @@ Public Class frmContractsS
             If Not New String() {"12"}.Contains(номерГЛР_безООПТ) Then Exit Sub
 
             If IO.File.Exists(fileErrors) Then
-                ' Every process named notepad is ended, not only one that shows this protocol.
+                ' Only a notepad process whose window title shows this protocol is ended.
                 Dim allProcesses() As Process = Process.GetProcessesByName("notepad")
                 For Each notePads As Process In allProcesses
-                    notePads.Kill()
+                    If notePads.MainWindowTitle.Contains(IO.Path.GetFileNameWithoutExtension(fileErrors)) Then notePads.Kill()
                 Next
             End If
             ' Append False starts a new protocol. "-".PadLeft(30) is 29 spaces and a dash.
@@ -468,7 +468,7 @@ Public Class frmContractsS
             If IO.File.Exists(fileErrors) Then
                 Dim allProcesses() As Process = Process.GetProcessesByName("notepad")
                 For Each notePads As Process In allProcesses
-                    notePads.Kill()
+                    If notePads.MainWindowTitle.Contains(IO.Path.GetFileNameWithoutExtension(fileErrors)) Then notePads.Kill()
                 Next
             End If
             WriterTXT(fileErrors, "-".PadLeft(30), False)
@@ -698,7 +698,7 @@ Public Class frmContractsS
             If IO.File.Exists(fileErrors) Then
                 Dim allProcesses() As Process = Process.GetProcessesByName("notepad")
                 For Each notePads As Process In allProcesses
-                    notePads.Kill()
+                    If notePads.MainWindowTitle.Contains(IO.Path.GetFileNameWithoutExtension(fileErrors)) Then notePads.Kill()
                 Next
             End If
             WriterTXT(fileErrors, "-".PadLeft(30), False)

@@ -266,7 +266,7 @@ Partial Public Class frmMain
 
             If File.Exists(fileErrors) Then
                 For Each pr_oldTXT As Process In Process.GetProcessesByName("notepad")
-                    pr_oldTXT.Kill()
+                    If pr_oldTXT.MainWindowTitle.Contains(Path.GetFileNameWithoutExtension(fileErrors)) Then pr_oldTXT.Kill()
                 Next
             End If
 
@@ -351,7 +351,7 @@ Partial Public Class frmMain
 
             If File.Exists(fileErrors) Then
                 For Each pr_oldTXT As Process In Process.GetProcessesByName("notepad")
-                    pr_oldTXT.Kill()
+                    If pr_oldTXT.MainWindowTitle.Contains(Path.GetFileNameWithoutExtension(fileErrors)) Then pr_oldTXT.Kill()
                 Next
             End If
 
