@@ -221,7 +221,7 @@ Partial Public Class frmContracts
                                         ' The timestamp and the selected tab title are written
                                         ' once, before the first violation only.
                                         If Not isDirty Then
-                                            WriterTXT(fileErrors, Now.ToString("yyyy.MM.dd hh:mm:ss"), True)
+                                            WriterTXT(fileErrors, Now.ToString("yyyy.MM.dd HH:mm:ss"), True)
                                             dict_cmbIndCur.TryGetValue(cmbox_Вкладки_2.Name, indCur)
                                             WriterTXT(fileErrors, cmbox_Вкладки_2.Items(indCur)(1).ToString.ToUpper, True)
                                         End If
@@ -251,7 +251,7 @@ Partial Public Class frmContracts
                                 ' of 10.00001 compares as equal and gives no warning.
                                 If rowValue.Key = "БольшеСуммы" And (Math.Round(valueData, 4) < Math.Round(complexValueSum, 4)) Then
                                     If Not isDirty Then
-                                        WriterTXT(fileErrors, Now.ToString("yyyy.MM.dd hh:mm:ss"), True)
+                                        WriterTXT(fileErrors, Now.ToString("yyyy.MM.dd HH:mm:ss"), True)
                                         dict_cmbIndCur.TryGetValue(cmbox_Вкладки_16.Name, indCur)
                                         WriterTXT(fileErrors, cmbox_Вкладки_16.Items(indCur)(1).ToString.ToUpper, True)
                                     End If

@@ -422,7 +422,7 @@ Public Class frmContractsS
                                 ' The timestamp and subject header is written only once, before
                                 ' the first violation, because isDirty also marks that the header
                                 ' exists.
-                                WriterTXT(fileErrors, Now.ToString("yyyy.MM.dd hh:mm:ss"), True)
+                                WriterTXT(fileErrors, Now.ToString("yyyy.MM.dd HH:mm:ss"), True)
                                 WriterTXT(fileErrors, LesSubRF.ToString.ToUpper, True)
                                 WriterTXT(fileErrors, "".PadLeft(30, " "), True)
                             End If
@@ -498,7 +498,7 @@ Public Class frmContractsS
                 While sqlReader_01.Read
                     If sumCol10 = 0 Then
                         If Not isDirty Then
-                            WriterTXT(fileErrors, Now.ToString("yyyy.MM.dd hh:mm:ss"), True)
+                            WriterTXT(fileErrors, Now.ToString("yyyy.MM.dd HH:mm:ss"), True)
                             WriterTXT(fileErrors, "", True)
                             WriterTXT(fileErrors, sqlReader_01(0).ToString.ToUpper, True)
                         End If
@@ -523,7 +523,7 @@ Public Class frmContractsS
                     sqlReader_01 = sqlCommand_1.ExecuteReader
                     While sqlReader_01.Read
                         If Not isDirty Then
-                            WriterTXT(fileErrors, Now.ToString("yyyy.MM.dd hh:mm:ss"), True)
+                            WriterTXT(fileErrors, Now.ToString("yyyy.MM.dd HH:mm:ss"), True)
                             WriterTXT(fileErrors, "", True)
                             WriterTXT(fileErrors, sqlReader_01(0).ToString.ToUpper, True)
                         End If
@@ -583,7 +583,7 @@ Public Class frmContractsS
                 ' difference of 0.41 becomes 0.4 and is logged.
                 If Math.Truncate(Math.Abs(sumCol10 - sumCol11_16) * 10) / 10 > 0.3 Then
                     If Not isDirty Then
-                        WriterTXT(fileErrors, Now.ToString("yyyy.MM.dd hh:mm:ss"), True)
+                        WriterTXT(fileErrors, Now.ToString("yyyy.MM.dd HH:mm:ss"), True)
                         WriterTXT(fileErrors, LesSubRF.ToString.ToUpper, True)
                         WriterTXT(fileErrors, "".PadLeft(30, " "), True)
                     End If
@@ -594,7 +594,7 @@ Public Class frmContractsS
                 ' Rows 20, 30 and 50 may fall short of their part sums by at most 0.3.
                 If CType(sumCol20, Double) + 0.3 < CType(sumCol21_24, Double) Then
                     If Not isDirty Then
-                        WriterTXT(fileErrors, Now.ToString("yyyy.MM.dd hh:mm:ss"), True)
+                        WriterTXT(fileErrors, Now.ToString("yyyy.MM.dd HH:mm:ss"), True)
                         WriterTXT(fileErrors, LesSubRF.ToString.ToUpper, True)
                         WriterTXT(fileErrors, "".PadLeft(30, " "), True)
                     End If
@@ -604,7 +604,7 @@ Public Class frmContractsS
 
                 If CType(sumCol30, Double) + 0.3 < CType(sumCol31_34, Double) Then
                     If Not isDirty Then
-                        WriterTXT(fileErrors, Now.ToString("yyyy.MM.dd hh:mm:ss"), True)
+                        WriterTXT(fileErrors, Now.ToString("yyyy.MM.dd HH:mm:ss"), True)
                         WriterTXT(fileErrors, LesSubRF.ToString.ToUpper, True)
                         WriterTXT(fileErrors, "".PadLeft(30, " "), True)
                     End If
@@ -614,7 +614,7 @@ Public Class frmContractsS
 
                 If CType(sumCol50, Double) + 0.3 < CType(sumCol51_53, Double) Then
                     If Not isDirty Then
-                        WriterTXT(fileErrors, Now.ToString("yyyy.MM.dd hh:mm:ss"), True)
+                        WriterTXT(fileErrors, Now.ToString("yyyy.MM.dd HH:mm:ss"), True)
                         WriterTXT(fileErrors, LesSubRF.ToString.ToUpper, True)
                         WriterTXT(fileErrors, "".PadLeft(30, " "), True)
                     End If
@@ -625,7 +625,7 @@ Public Class frmContractsS
                 ' Row 13 may fall short of row 23 by at most 0.3.
                 If CType(sumCol13, Double) + 0.3 < CType(sumCol23, Double) Then
                     If Not isDirty Then
-                        WriterTXT(fileErrors, Now.ToString("yyyy.MM.dd hh:mm:ss"), True)
+                        WriterTXT(fileErrors, Now.ToString("yyyy.MM.dd HH:mm:ss"), True)
                         WriterTXT(fileErrors, LesSubRF.ToString.ToUpper, True)
                         WriterTXT(fileErrors, "".PadLeft(30, " "), True)
                     End If
@@ -655,7 +655,7 @@ Public Class frmContractsS
                 Dim LesSubRF = _listSubRF(0)
                 If CType(sumCol10, Double) + 0.3 < CType(sumCol11_16, Double) Then
                     If Not isDirty Then
-                        WriterTXT(fileErrors, Now.ToString("yyyy.MM.dd hh:mm:ss"), True)
+                        WriterTXT(fileErrors, Now.ToString("yyyy.MM.dd HH:mm:ss"), True)
                         WriterTXT(fileErrors, LesSubRF.ToString.ToUpper, True)
                         WriterTXT(fileErrors, "".PadLeft(30, " "), True)
                     End If
@@ -722,7 +722,7 @@ Public Class frmContractsS
                 ' against 99.65 differs by 0.35, which becomes 0.3 and passes.
                 If Math.Truncate(Math.Abs(znDot_1 - znDot_2) * 10) / 10 > 0.3 Then
                     If Not isDirty Then
-                        WriterTXT(fileErrors, Now.ToString("yyyy.MM.dd hh:mm:ss"), True)
+                        WriterTXT(fileErrors, Now.ToString("yyyy.MM.dd HH:mm:ss"), True)
                         WriterTXT(fileErrors, LesSubRF.ToString.ToUpper, True)
                         WriterTXT(fileErrors, "".PadLeft(30, " "), True)
                     End If

@@ -275,7 +275,7 @@ Partial Public Class frmMain
 
             While (dr_9.Read)
                 If isDirty = False Then
-                    WriterTXT(fileErrors, Now.ToString("yyyy.MM.dd hh:mm:ss"), True)
+                    WriterTXT(fileErrors, Now.ToString("yyyy.MM.dd HH:mm:ss"), True)
                 End If
 
                 If tabPartName <> dr_9(0).ToString Then
@@ -365,7 +365,7 @@ Partial Public Class frmMain
                 dr15 = cmd_15.ExecuteReader
 
                 While (dr15.Read)
-                    If isDirty = False Then WriterTXT(fileErrors, Now.ToString("yyyy.MM.dd hh:mm:ss"), True)
+                    If isDirty = False Then WriterTXT(fileErrors, Now.ToString("yyyy.MM.dd HH:mm:ss"), True)
                     If tabPartName <> dr15(0).ToString Then
                         tabPartName = dr15(0).ToString
                         WriterTXT(fileErrors, "", True)
@@ -412,7 +412,7 @@ Partial Public Class frmMain
                     cmd_15 = New OleDbCommand(sqlString, db)
                     dr15 = cmd_15.ExecuteReader
                     While (dr15.Read)
-                        If isDirty = False Then WriterTXT(fileErrors, Now.ToString("yyyy.MM.dd hh:mm:ss"), True)
+                        If isDirty = False Then WriterTXT(fileErrors, Now.ToString("yyyy.MM.dd HH:mm:ss"), True)
                         If tabPartName <> dr15(0).ToString Then
                             tabPartName = dr15(0).ToString
                             WriterTXT(fileErrors, "", True)

@@ -77,7 +77,7 @@ Partial Public Class frmMain
                 myTxtDB = myCmd2DB.ExecuteReader()
 
                 While myTxtDB.Read
-                    If Not isDirty Then WriterTXT(fileErrors, Now.ToString("yyyy.MM.dd hh:mm:ss"), True)
+                    If Not isDirty Then WriterTXT(fileErrors, Now.ToString("yyyy.MM.dd HH:mm:ss"), True)
 
                     ' mySheet keeps its value across all queries of this method, and a heading is
                     ' written whenever the name differs from the previous logged row. A unit
@@ -127,7 +127,7 @@ Partial Public Class frmMain
                     myTxtDB = myCmd2DB.ExecuteReader()
 
                     While myTxtDB.Read
-                        If Not isDirty Then WriterTXT(fileErrors, Now.ToString("yyyy.MM.dd hh:mm:ss"), True)
+                        If Not isDirty Then WriterTXT(fileErrors, Now.ToString("yyyy.MM.dd HH:mm:ss"), True)
 
                         If Not mySheet = myTxtDB(0).ToString Then
                             mySheet = myTxtDB(0).ToString
@@ -255,7 +255,7 @@ Partial Public Class frmMain
                     myTxtDB = myCmd2DB.ExecuteReader()
 
                     While myTxtDB.Read
-                        If Not isDirty Then WriterTXT(fileErrors, Now.ToString("yyyy.MM.dd hh:mm:ss"), True)
+                        If Not isDirty Then WriterTXT(fileErrors, Now.ToString("yyyy.MM.dd HH:mm:ss"), True)
 
                         If Not mySheet = myTxtDB(0).ToString Then
                             mySheet = myTxtDB(0).ToString
@@ -282,7 +282,7 @@ Partial Public Class frmMain
                 myTxtDB = myCmd2DB.ExecuteReader()
 
                 While myTxtDB.Read
-                    If Not isDirty Then WriterTXT(fileErrors, Now.ToString("yyyy.MM.dd hh:mm:ss"), True)
+                    If Not isDirty Then WriterTXT(fileErrors, Now.ToString("yyyy.MM.dd HH:mm:ss"), True)
 
                     If Not mySheet = myTxtDB(0).ToString Then
                         mySheet = myTxtDB(0).ToString
@@ -330,7 +330,7 @@ Partial Public Class frmMain
                 myTxtDB = myCmd2DB.ExecuteReader()
 
                 While myTxtDB.Read
-                    If Not isDirty Then WriterTXT(fileErrors, Now.ToString("yyyy.MM.dd hh:mm:ss"), True)
+                    If Not isDirty Then WriterTXT(fileErrors, Now.ToString("yyyy.MM.dd HH:mm:ss"), True)
 
                     If Not mySheet = myTxtDB(0).ToString Then
                         mySheet = myTxtDB(0).ToString
@@ -353,7 +353,7 @@ Partial Public Class frmMain
                     myTxtDB = myCmd2DB.ExecuteReader()
 
                     While myTxtDB.Read
-                        If Not isDirty Then WriterTXT(fileErrors, Now.ToString("yyyy.MM.dd hh:mm:ss"), True)
+                        If Not isDirty Then WriterTXT(fileErrors, Now.ToString("yyyy.MM.dd HH:mm:ss"), True)
 
                         If Not mySheet = myTxtDB(0).ToString Then
                             mySheet = myTxtDB(0).ToString
@@ -380,7 +380,7 @@ Partial Public Class frmMain
             myTxtDB = myCmd2DB.ExecuteReader()
 
             While myTxtDB.Read
-                If Not isDirty Then WriterTXT(fileErrors, Now.ToString("yyyy.MM.dd hh:mm:ss"), True)
+                If Not isDirty Then WriterTXT(fileErrors, Now.ToString("yyyy.MM.dd HH:mm:ss"), True)
 
                 If Not mySheet = myTxtDB(0).ToString Then
                     mySheet = myTxtDB(0).ToString
