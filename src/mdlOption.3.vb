@@ -30,8 +30,8 @@ Partial Module mdlOption
 
             WriterTXT(fileProtocol, "")
 
-            ' The match is case-sensitive and exact, so ".XLS" and ".xlsx" files are skipped.
-            Dim fileList As List(Of String) = Directory.EnumerateFiles(Application.StartupPath & "\Загрузка").Select(Function(file) file).Where(Function(file) file.ToString().EndsWith(".xls")).ToList
+            ' EndsWith ignores case here, so ".xls" and ".xlsx" files are both picked up.
+            Dim fileList As List(Of String) = Directory.EnumerateFiles(Application.StartupPath & "\Загрузка").Select(Function(file) file).Where(Function(file) file.ToString().EndsWith(".xls", StringComparison.OrdinalIgnoreCase) OrElse file.ToString().EndsWith(".xlsx", StringComparison.OrdinalIgnoreCase)).ToList
             ' The Return still runs the Finally block, so the user sees the "no files loaded"
             ' message and the protocol opens.
             If fileList.Count = 0 Then

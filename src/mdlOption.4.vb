@@ -3,7 +3,7 @@ Imports System.Data.OleDb
 
 Partial Module mdlOption
     ''' <summary>
-    ''' Imports every .xls file from the Загрузка folder under the startup path. A codeLesn of "*"
+    ''' Imports every .xls and .xlsx file from the Загрузка folder under the startup path. A codeLesn of "*"
     ''' replaces rows for the whole region in Данные_1ГЛР_суб; any other value replaces one
     ''' forestry's rows in Данные_1ГЛР. Each file is checked first, then logged, then loaded in its
     ''' own transaction.
@@ -50,10 +50,10 @@ Partial Module mdlOption
 
 
         Try
-            ' EndsWith is case-sensitive here, so ".XLS" and ".xlsx" files are not picked up.
+            ' EndsWith ignores case here, so ".xls" and ".xlsx" files are both picked up.
             Dim listFiles = From file In Directory.EnumerateFiles(Application.StartupPath + "\Загрузка")
                             Select file
-                            Where file.ToString().EndsWith(".xls")
+                            Where file.ToString().EndsWith(".xls", StringComparison.OrdinalIgnoreCase) OrElse file.ToString().EndsWith(".xlsx", StringComparison.OrdinalIgnoreCase)
             Dim СписокФайлов As List(Of String) = listFiles.ToList()
             If СписокФайлов.Count = 0 Then
                 strProvEx = "В папке Загрузка нет файла для импорта."

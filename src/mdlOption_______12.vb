@@ -58,7 +58,7 @@ Partial Module mdlOption
             Dim _Name As String
 
             '01.01.2010 -----Начало
-            listFiles = Directory.EnumerateFiles(Application.StartupPath & "\Загрузка").Select(Function(file) file).Where(Function(file) file.ToString.EndsWith(".xls")).ToList
+            listFiles = Directory.EnumerateFiles(Application.StartupPath & "\Загрузка").Select(Function(file) file).Where(Function(file) file.ToString.EndsWith(".xls", StringComparison.OrdinalIgnoreCase) OrElse file.ToString.EndsWith(".xlsx", StringComparison.OrdinalIgnoreCase)).ToList
 
             ' Finally still runs after this exit. It shows the "not loaded" message and opens the
             ' protocol, which is rewritten here with the reason.
