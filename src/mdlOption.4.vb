@@ -58,7 +58,8 @@ Partial Module mdlOption
             If СписокФайлов.Count = 0 Then
                 strProvEx = "В папке Загрузка нет файла для импорта."
                 ' Exit Sub inside Try still runs Finally, so the user sees the "no files loaded"
-                ' message.
+                ' message and the protocol, which is rewritten here with the reason.
+                WriterTXT(fileProtocol, strProvEx, False)
                 Exit Sub
             End If
             WriterTXT(fileProtocol, "", False)
