@@ -157,18 +157,21 @@ Partial Module mdlOption
                                 '*--------------------------------------------------------------*
                                 If codeLesn <> "*" Then
                                     '*---- delete FROM Данные_1ГЛР -----*
-                                    importCommand.CommandText = "delete * " & "FROM Данные_1ГЛР WHERE (((Данные_1ГЛР.КодЦН)<>'50' and (Данные_1ГЛР.КодЦН)<>'51' and (Данные_1ГЛР.КодЦН)<>'52' and (Данные_1ГЛР.КодЦН)<>'53' and (Данные_1ГЛР.КодЦН)<>'54' and (Данные_1ГЛР.КодЦН)<>'44' and (Данные_1ГЛР.КодЦН)<>'42')" & IIf(codeLesn = "*", "", " AND КодЛесничества = ?") & ");"
+                                    importCommand.CommandText = "delete * " & "FROM Данные_1ГЛР WHERE (((Данные_1ГЛР.КодЦН)<>'50' and (Данные_1ГЛР.КодЦН)<>'51' and (Данные_1ГЛР.КодЦН)<>'52' and (Данные_1ГЛР.КодЦН)<>'53' and (Данные_1ГЛР.КодЦН)<>'54' and (Данные_1ГЛР.КодЦН)<>'44' and (Данные_1ГЛР.КодЦН)<>'42') AND КодСубъектаРФ = ?" & IIf(codeLesn = "*", "", " AND КодЛесничества = ?") & ");"
+                                    importCommand.Parameters.AddWithValue("КодСубъектаРФ", codeSub)
                                     importCommand.Parameters.AddWithValue("КодЛесничества", codeLesn)
                                     importCommand.ExecuteNonQuery()
-                                    ' The INSERT has no placeholders, so the delete's parameter
+                                    ' The INSERT has no placeholders, so the delete's parameters
                                     ' must not be carried over to it.
                                     importCommand.Parameters.Clear()
                                     importCommand.CommandText = String.Format("INSERT INTO Данные_1ГЛР " & sqlText3_1_ppp_lesfond)
                                     importCommand.ExecuteNonQuery()
                                 Else
                                     '*---- delete FROM Данные_1ГЛР_суб -----*
-                                    importCommand.CommandText = "delete * " & "FROM Данные_1ГЛР_суб WHERE (((Данные_1ГЛР_суб.КодЦН)<>'50' and (Данные_1ГЛР_суб.КодЦН)<>'51' and (Данные_1ГЛР_суб.КодЦН)<>'52' and (Данные_1ГЛР_суб.КодЦН)<>'53' and (Данные_1ГЛР_суб.КодЦН)<>'54' and (Данные_1ГЛР_суб.КодЦН)<>'44' and (Данные_1ГЛР_суб.КодЦН)<>'42')" & IIf(codeLesn = "*", "", " And КодЛесничества ='" & codeLesn & "'") & ");"
+                                    importCommand.CommandText = "delete * " & "FROM Данные_1ГЛР_суб WHERE (((Данные_1ГЛР_суб.КодЦН)<>'50' and (Данные_1ГЛР_суб.КодЦН)<>'51' and (Данные_1ГЛР_суб.КодЦН)<>'52' and (Данные_1ГЛР_суб.КодЦН)<>'53' and (Данные_1ГЛР_суб.КодЦН)<>'54' and (Данные_1ГЛР_суб.КодЦН)<>'44' and (Данные_1ГЛР_суб.КодЦН)<>'42') AND КодСубъектаРФ = ?" & IIf(codeLesn = "*", "", " And КодЛесничества ='" & codeLesn & "'") & ");"
+                                    importCommand.Parameters.AddWithValue("КодСубъектаРФ", codeSub)
                                     importCommand.ExecuteNonQuery()
+                                    importCommand.Parameters.Clear()
                                     importCommand.CommandText = String.Format("INSERT INTO Данные_1ГЛР_суб " & sqlText3_1_ppp_lesfond)
                                     importCommand.ExecuteNonQuery()
                                 End If
