@@ -29,6 +29,7 @@ Partial Module L_Отчёты
       If Dir(myTemplate) = "" Then
         MsgBox("В текущей директории не найден файл шаблона " & _
                mdlПараметры.Shablon_GLR_lesn)
+        conn.Close()
         Exit Sub
       End If
 
@@ -37,6 +38,7 @@ Partial Module L_Отчёты
       If mySub = "" Or myLesn = "" Then
         MsgBox("Не указан субъект или лесничество " & _
                "для формирования отчёта!!!")
+        conn.Close()
         Exit Sub
       End If
       ' Single quotes are doubled because both codes are pasted inside quoted SQL literals. This
