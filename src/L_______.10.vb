@@ -157,6 +157,7 @@ Partial Module L_Отчёты
             ' The workbook is not closed on this path, and the connection is closed here for the
             ' same reason as on early exits.
             conn.Close()
+            L_Выполнение_ПБ.Close()
             MsgBox(ex.Message)
             KillEXCEL_V(True)
         End Try

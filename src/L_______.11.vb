@@ -296,6 +296,7 @@ Partial Module L_Отчёты
             ' On any error the connection is closed and the message is shown. Execution does not
             ' reach the normal Excel shutdown above.
             myConnBD.Close()
+            L_Выполнение_ПБ.Close()
             MsgBox(ex.Message)
             Call KillEXCEL_V(True)
         End Try

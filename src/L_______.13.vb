@@ -252,6 +252,7 @@ Partial Module L_Отчёты
             CN.Close()
         Catch ex As Exception
             CN.Close()
+            L_Выполнение_ПБ.Close()
             MsgBox(ex.Message)
             KillEXCEL_V(True)
         End Try

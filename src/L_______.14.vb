@@ -252,6 +252,7 @@ Partial Module L_Отчёты
             ' On any error the connection is closed and Excel is shut down too, and then the
             ' message is shown.
             myConnectionA.Close()
+            L_Выполнение_ПБ.Close()
             MsgBox(ex.Message)
             ' закрываем EXCEL
             Call KillEXCEL_V(True)

@@ -217,6 +217,7 @@ Partial Module L_Отчёты
             ' Runs for any error in either branch; the connection is closed here because the
             ' normal close is skipped.
             cnAccess.Close()
+            L_Выполнение_ПБ.Close()
             MsgBox(ex.Message)
             KillEXCEL_V(True)
         End Try

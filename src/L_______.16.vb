@@ -317,6 +317,7 @@ Partial Module L_Отчёты
             MsgBox("Файлы сохранены в папку " + System.IO.Directory.GetCurrentDirectory() + "\Выходные_документы\" & Year(Now()) & "_" & Month(Now()) & "_" & DateAndTime.Day(Now()))
         Catch ex As Exception
             strConn.Close()
+            L_Выполнение_ПБ.Close()
             MsgBox(ex.Message)
             Call KillEXCEL_V(True)
         End Try

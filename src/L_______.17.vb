@@ -112,6 +112,7 @@ Partial Module L_Отчёты
             ' The connection is closed here as well, because an error skips the Close in the Try
             ' block.
             conn.Close()
+            L_Выполнение_ПБ.Close()
             MsgBox(ex.Message)
             KillEXCEL_V(True)
         End Try
@@ -212,6 +213,7 @@ Partial Module L_Отчёты
             L_Выполнение_ПБ.Close()
         Catch ex As Exception
             conn.Close()
+            L_Выполнение_ПБ.Close()
             MsgBox(ex.Message)
             KillEXCEL_V(True)
         End Try

@@ -159,6 +159,7 @@ Partial Module L_Отчёты
         Catch ex As Exception
             'ошибка при использовании excel 
             cnБД.Close()
+            L_Выполнение_ПБ.Close()
             MsgBox(ex.Message)
             KillEXCEL_V(True)
         End Try

@@ -171,6 +171,7 @@ Partial Module L_Отчёты
 
         Catch ex As Exception
             cnOLEDB.Close()
+            L_Выполнение_ПБ.Close()
             MsgBox(ex.Message)
             KillEXCEL_V(True)
         End Try

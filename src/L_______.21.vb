@@ -231,6 +231,7 @@ Partial Module L_Отчёты
             ' On any error the connection is closed and Excel is shut down. Files saved before the
             ' error stay in the output folder.
             cnADO.Close()
+            L_Выполнение_ПБ.Close()
             MsgBox(ex.Message)
             KillEXCEL_V(True)
         End Try

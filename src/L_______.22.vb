@@ -272,6 +272,7 @@ Partial Module L_Отчёты
 
         Catch ex As Exception
             cn1.Close()
+            L_Выполнение_ПБ.Close()
             MsgBox(ex.Message)
             KillEXCEL_V(True)
             Exit Sub

@@ -303,6 +303,7 @@ Partial Module L_Отчёты
             ' Any failure ends the whole run. Districts already saved stay on disk, and the rest
             ' are not produced.
             myConnection.Close()
+            L_Выполнение_ПБ.Close()
             MsgBox(ex.Message)
             Call KillEXCEL_V(True)
         End Try

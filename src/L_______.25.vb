@@ -287,6 +287,7 @@ Partial Module L_Отчёты
             & Year(Now) & "_" & Month(Now) & "_" & DateAndTime.Day(Now))
         Catch ex As Exception
             cn.Close()
+            L_Выполнение_ПБ.Close()
             MsgBox(ex.Message)
             KillEXCEL_V(True)
         End Try

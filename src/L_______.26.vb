@@ -163,6 +163,7 @@ Partial Module L_Отчёты
             conn.Close()
         Catch ex As Exception
             conn.Close()
+            L_Выполнение_ПБ.Close()
             MsgBox(ex.Message)
             KillEXCEL_V(True)
         End Try

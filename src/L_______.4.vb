@@ -297,6 +297,7 @@ K:
 
         Catch ex As Exception
             myConn.Close()
+            L_Выполнение_ПБ.Close()
             MsgBox(ex.Message)
             KillEXCEL_V(True)
         End Try

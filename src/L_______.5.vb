@@ -123,6 +123,7 @@ Partial Module L_Отчёты
         Catch ex As Exception
             conn.Close()
 
+            L_Выполнение_ПБ.Close()
             MsgBox(ex.Message)
 
             L_program.KillEXCEL_V(True)
@@ -228,6 +229,7 @@ Partial Module L_Отчёты
         Catch ex As Exception
             conn.Close()
 
+            L_Выполнение_ПБ.Close()
             MsgBox(ex.Message)
 
             L_program.KillEXCEL_V(True)

@@ -181,6 +181,7 @@ Partial Module L_Отчёты
             L_Выполнение_ПБ.Close()
         Catch ex As Exception
             L_НоваяБД.Close()
+            L_Выполнение_ПБ.Close()
             MsgBox(ex.Message)
             Call KillEXCEL_V(True)
         End Try

@@ -216,6 +216,7 @@ Partial Module L_Отчёты
 
         Catch ex As Exception
             cnCurs.Close()
+            L_Выполнение_ПБ.Close()
             MsgBox(ex.Message)
             KillEXCEL_V(True)
         End Try

@@ -274,6 +274,7 @@ Partial Module L_Отчёты
             ' The connection is closed here because the code after the Try block is not reached on
             ' an error.
             cnn.Close()
+            L_Выполнение_ПБ.Close()
             MsgBox(ex.Message)
             KillEXCEL_V(True)
         End Try

@@ -180,6 +180,7 @@ Partial Module L_Отчёты
 
         Catch ex As Exception
             cnAdo.Close()
+            L_Выполнение_ПБ.Close()
             MsgBox(ex.Message)
             KillEXCEL_V(True)
         End Try
