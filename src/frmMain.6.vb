@@ -19,7 +19,7 @@ Partial Public Class frmMain
 
             ' Only rows where АрендаОП exceeds ВсегоОП are returned. Rows with NULL in either
             ' column fail the comparison and never reach the log.
-            Dim cmdSQL As New OleDb.OleDbCommand("SELECT Словарь_Лесничеств.НаименованиеЛесничества, Сп_ТипДороги_17.Наименование, Данные_17ГЛР.ВсегоОП, Данные_17ГЛР.АрендаОП FROM (Сп_ТипДороги_17 INNER JOIN Данные_17ГЛР ON Сп_ТипДороги_17.КодТипаДороги = Данные_17ГЛР.КодТипаДороги) INNER JOIN Словарь_Лесничеств ON (Данные_17ГЛР.КодЛесничества = Словарь_Лесничеств.КодЛесничества) AND (Данные_17ГЛР.КодСубъектаРФ = Словарь_Лесничеств.КодСубъектаРФ) WHERE (((Данные_17ГЛР.ВсегоОП)<[Данные_17ГЛР].[АрендаОП])) ORDER BY Данные_17ГЛР.КодТипаДороги;", conn)
+            Dim cmdSQL As New OleDb.OleDbCommand("SELECT Словарь_Лесничеств.НаименованиеЛесничества, Сп_ТипДороги_17.Наименование, Данные_17ГЛР.ВсегоОП, Данные_17ГЛР.АрендаОП FROM (Сп_ТипДороги_17 INNER JOIN Данные_17ГЛР ON Сп_ТипДороги_17.КодТипаДороги = Данные_17ГЛР.КодТипаДороги) INNER JOIN Словарь_Лесничеств ON (Данные_17ГЛР.КодЛесничества = Словарь_Лесничеств.КодЛесничества) AND (Данные_17ГЛР.КодСубъектаРФ = Словарь_Лесничеств.КодСубъектаРФ) WHERE (((Данные_17ГЛР.ВсегоОП)<[Данные_17ГЛР].[АрендаОП])) ORDER BY Словарь_Лесничеств.НаименованиеЛесничества, Данные_17ГЛР.КодТипаДороги;", conn)
 
             Dim readerSQL As OleDb.OleDbDataReader = cmdSQL.ExecuteReader
 
@@ -49,8 +49,8 @@ Partial Public Class frmMain
                     WriterTXT(fileErrors, Now.ToString("yyyy.MM.dd HH:mm:ss"), True)
                 End If
 
-                ' Rows are ordered by road type, not by forestry unit, so the same unit's heading
-                ' can appear several times when its rows are not adjacent.
+                ' Rows are ordered by forestry unit, then road type, so each unit's heading is
+                ' written once.
                 If vLes <> readerSQL(0).ToString Then
                     vLes = readerSQL(0).ToString
                     WriterTXT(fileErrors, "", True)
