@@ -75,14 +75,16 @@ Public Class ExcelTests
     Public Sub PppImportForForestryReplacesItsLines()
         Dim main = Workstation("24", "2401")
         Column("INSERT INTO Данные_13ГЛР (КодСубъектаРФ, КодЛесничества, КодЛесКультуры, ЛесНасажденияВсегоПО) VALUES " &
-               "('24', '2401', '120', 9), ('24', '2401', '130', 7), ('24', '2402', '100', 5)")
+               "('24', '2401', '120', 9), ('24', '2401', '130', 7), ('24', '2402', '100', 5), ('17', '2401', '120', 6)")
         ' Line 130 is entered by hand and kept.
         Workbook("ppp.xls", "форма 13 ГЛР", {"Красноярский край", "Ачинское лесничество", "100", "12,5", "", "3"},
                  {"Красноярский край", "Ачинское лесничество", "110", "12.5"}, {"Красноярский край", "Ачинское лесничество", "130", "99"})
         main.btn_ИмпортPPP.PerformClick()
 
         Assert.Equal({"2401 100 12.5 3.0", "2401 110 12.5 0.0", "2401 130 7.0 0.0", "2402 100 5.0 0.0"},
-                     Column("SELECT КодЛесничества || ' ' || КодЛесКультуры || ' ' || ЛесНасажденияВсегоПО || ' ' || ЛесНасажденияПГ FROM Данные_13ГЛР ORDER BY 1"))
+                     Column("SELECT КодЛесничества || ' ' || КодЛесКультуры || ' ' || ЛесНасажденияВсегоПО || ' ' || ЛесНасажденияПГ FROM Данные_13ГЛР WHERE КодСубъектаРФ = '24' ORDER BY 1"))
+        ' Another subject's forestry with the same code keeps its rows.
+        Assert.Equal({"6"}, Column("SELECT ЛесНасажденияВсегоПО FROM Данные_13ГЛР WHERE КодСубъектаРФ = '17'"))
         Assert.Empty(Column("SELECT * FROM Данные_13ГЛР_ppp_lesfond"))
         Assert.Contains("ИМПОРТИРОВАНО:  2 записей", Protocol())
         Assert.Equal(Dir & "/ПротоколЗагрузки.txt", Opened(1).Single())
@@ -91,7 +93,7 @@ Public Class ExcelTests
     <Fact>
     Public Sub PppImportForSubjectLoadsSubjectTable()
         Dim main = Workstation("17", "*")
-        Column("INSERT INTO Данные_13ГЛР_суб (КодСубъектаРФ, КодЛесКультуры, ЛесНасажденияВсегоПО) VALUES ('17', '110', 9), ('17', '230', 7)")
+        Column("INSERT INTO Данные_13ГЛР_суб (КодСубъектаРФ, КодЛесКультуры, ЛесНасажденияВсегоПО) VALUES ('17', '110', 9), ('17', '230', 7), ('24', '110', 4)")
         ' The forestry column is not read. Line 160 is not taken from the file: the subject
         ' recalculation makes it 100 − (110 + 120 + 140 + 150), line 130 being empty.
         Workbook("sub.xls", "форма 13 ГЛР", {"Республика Тыва", "", "100", "0.5"}, {"Республика Тыва", "", "110", "0.3"},
@@ -100,6 +102,8 @@ Public Class ExcelTests
 
         Assert.Equal({"100 0.5", "110 0.3", "120 0.1", "160 0.1", "230 7.0"},
                      Column("SELECT КодЛесКультуры || ' ' || ЛесНасажденияВсегоПО FROM Данные_13ГЛР_суб WHERE КодСубъектаРФ = '17' ORDER BY 1"))
+        ' Another subject's rows stay.
+        Assert.Equal({"110 4.0"}, Column("SELECT КодЛесКультуры || ' ' || ЛесНасажденияВсегоПО FROM Данные_13ГЛР_суб WHERE КодСубъектаРФ = '24'"))
         Assert.Equal(Dir & "/ПротоколЗагрузки.txt", Opened(1).Single())
     End Sub
 
