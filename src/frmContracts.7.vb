@@ -372,7 +372,7 @@ Partial Public Class frmContracts
                     Next
 
                     If строка_с_колонками_ЛС <> "" Then
-                        If col.Contains("НЗ") Then 'в случае, если в этой колонке ВСЕГО то отмечаем индекс этой колонки
+                        If col.Contains("НЗ") And col.Contains("НЗВсего") = False Then 'в случае, если в этой колонке ВСЕГО то отмечаем индекс этой колонки
                             ' НЗВсего must be written before ОбщаяПлощадьЛесов is summed, because
                             ' that sum reads the new НЗВсего.
                             g_ОЗС_ВСЕГО_Суммарно = 0
@@ -399,7 +399,7 @@ Partial Public Class frmContracts
 
                             dtGrid.Rows(e.RowIndex).Cells(i_ОЗС_ВСЕГО_Суммарно).Value = g_ОЗС_ВСЕГО_Суммарно
 
-                        ElseIf col.Contains("ЛЗВ") And col.Contains("Всего") = False Then
+                        ElseIf col.Contains("ЛЗВ") And col.Contains("Всего") = False And col.Contains("ЛЗВЛесовосстановлениеИтого") = False Then
                             ' The order is subtotal, then ЛЗВсего, then ОбщаяПлощадьЛесов. Each
                             ' later sum reads the cell the earlier step just wrote, so the steps
                             ' cannot be swapped.
@@ -521,7 +521,7 @@ Partial Public Class frmContracts
                     If строка_с_колонками_ЛС <> "" Then
                         ' НЗ columns are summed into НЗИтого. Unlike report 1, no overall forest
                         ' area is kept here.
-                        If col.Contains("НЗ") Then 'в случае, если в этой колонке ВСЕГО то отмечаем индекс этой колонки
+                        If col.Contains("НЗ") And col.Contains("НЗИтого") = False Then 'в случае, если в этой колонке ВСЕГО то отмечаем индекс этой колонки
                             g_ОЗС_ВСЕГО_Суммарно = 0
                             For i As Integer = 0 To dtGrid.Columns.Count - 1
                                 If dtGrid.Columns(i).Name = "НЗИтого" Then i_ОЗС_ВСЕГО_Суммарно = i
@@ -533,7 +533,7 @@ Partial Public Class frmContracts
                             Next
 
                             dtGrid.Rows(e.RowIndex).Cells(i_ОЗС_ВСЕГО_Суммарно).Value = g_ОЗС_ВСЕГО_Суммарно
-                        ElseIf col.Contains("ЛЗВ") Then
+                        ElseIf col.Contains("ЛЗВ") And col.Contains("ЛЗВЛесовосстановлениеИтого") = False Then
                             g_ОЗС_ВСЕГО_Суммарно = 0
                             For i As Integer = 0 To dtGrid.Columns.Count - 1
                                 If dtGrid.Columns(i).Name = "ЛЗВЛесовосстановлениеИтого" Then i_ОЗС_ВСЕГО_Суммарно = i

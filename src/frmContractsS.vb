@@ -815,9 +815,10 @@ Public Class frmContractsS
 
     ''' <summary>
     ''' Each total this handler writes raises CellValueChanged again, with the total column as
-    ''' e.ColumnIndex. ОбщаяПлощадьЛесов contains neither "НЗ" nor "ЛЗ", so a write to it leads to
-    ''' no further write. A change to any column outside the НЗ and ЛЗ families is only checked for
-    ''' emptiness and never recalculated.
+    ''' e.ColumnIndex. The total columns pass none of the branch tests, and ОбщаяПлощадьЛесов
+    ''' contains neither "НЗ" nor "ЛЗ", so a write to them leads to no further write. A change
+    ''' to any column outside the НЗ and ЛЗ families is only checked for emptiness and never
+    ''' recalculated.
     ''' </summary>
     Private Sub dtGrid_CellValueChanged(sender As Object, e As DataGridViewCellEventArgs) Handles dtGrid.CellValueChanged
         Dim x As Decimal = 0
@@ -892,7 +893,7 @@ Public Class frmContractsS
                         ' columns, and ОбщаяПлощадьЛесов is ЛЗВсего + НЗВсего. Example: ЛЗВсего
                         ' 12.5 and НЗВсего 3.25 give 15.75. Each step reads the value written by
                         ' the step before, so the order of the loops must stay.
-                        If indCol.Contains("НЗ") Then
+                        If indCol.Contains("НЗ") And Not indCol.Contains("НЗВсего") Then
                             sum = 0
                             For col_K As Integer = 0 To dtGrid.Columns.Count - 1
                                 If dtGrid.Columns(col_K).Name = "НЗВсего" Then indexCol = col_K
@@ -915,7 +916,7 @@ Public Class frmContractsS
                                 End If
                             Next
                             dtGrid.Rows(e.RowIndex).Cells(indexCol).Value = sum
-                        ElseIf indCol.Contains("ЛЗВ") And Not indCol.Contains("Всего") Then
+                        ElseIf indCol.Contains("ЛЗВ") And Not indCol.Contains("Всего") And Not indCol.Contains("ЛЗВЛесовосстановлениеИтого") Then
                             sum = 0
                             For col_K As Integer = 0 To dtGrid.Columns.Count - 1
                                 If dtGrid.Columns(col_K).Name = "ЛЗВЛесовосстановлениеИтого" Then indexCol = col_K
@@ -1022,7 +1023,7 @@ Public Class frmContractsS
                     Else
                         ' Form 12 has no grand total. НЗИтого is НЗБолота + НЗПески + НЗПрочие,
                         ' and ЛЗВЛесовосстановлениеИтого is the sum of the other ЛЗВ columns.
-                        If indCol.Contains("НЗ") Then
+                        If indCol.Contains("НЗ") And Not indCol.Contains("НЗИтого") Then
                             sum = 0
                             For col_K As Integer = 0 To dtGrid.Columns.Count - 1
                                 If dtGrid.Columns(col_K).Name = "НЗИтого" Then indexCol = col_K
@@ -1033,7 +1034,7 @@ Public Class frmContractsS
                                 End If
                             Next
                             dtGrid.Rows(e.RowIndex).Cells(indexCol).Value = sum
-                        ElseIf indCol.Contains("ЛЗВ") Then
+                        ElseIf indCol.Contains("ЛЗВ") And Not indCol.Contains("ЛЗВЛесовосстановлениеИтого") Then
                             sum = 0
                             For col_K As Integer = 0 To dtGrid.Columns.Count - 1
                                 If dtGrid.Columns(col_K).Name = "ЛЗВЛесовосстановлениеИтого" Then indexCol = col_K
