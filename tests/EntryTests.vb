@@ -160,6 +160,13 @@ Public Class EntryTests
         Assert.Contains("Не загружены данные PPP_lesfond.", text)
         Assert.Contains("Загружено 0 из 2 лесничеств.", text)
         Assert.EndsWith("ПротоколОшибок.txt", Opened(1).Last())
+
+        ' Line 13 is part of line 10's sum, and the message names it.
+        main = Start("24", "*", SubjectRow("24", "100", 2), SubjectRow("24", "130", 1))
+        main.btn_Ввод_суб.PerformClick()
+        Answers.Enqueue(DialogResult.No)
+        Find(Of frmContractsS)().btn_Close.PerformClick()
+        Assert.Contains("строка 10 (2 тыс.га) должна быть РАВНА сумме строк 11+12+13+14+15+16 (1 тыс.га)", Protocol("ПротоколОшибок.txt"))
     End Sub
 
     ''' <summary>The control check: no errors gives the message; errors go to ПротоколКонтроля.txt, which is opened.
