@@ -113,7 +113,8 @@ Partial Module L_Отчёты
           cmd2 = New OleDbCommand(mySQL, conn)
           rdr2 = cmd2.ExecuteReader
 
-          ' If several rows match, the last one read wins.
+          ' If several rows match, the last one read wins; with none the name is left empty.
+          Лесничество = ""
           While rdr2.Read
             Лесничество = rdr2(0)
           End While
