@@ -21,6 +21,7 @@ Module L_program
             Return str
         Catch ex As Exception
             ' After an error the function returns Nothing, not "".
+            cn.Close()
             MsgBox(ex.Message)
         End Try
     End Function
