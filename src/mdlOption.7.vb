@@ -347,7 +347,7 @@ Partial Module mdlOption
 
         zipStream.Write(BitConverter.GetBytes(namePostBession.Length), 0, Marshal.SizeOf(GetType(System.Int32)))
         For Each ch As Char In namePostBession
-            zipStream.Write(BitConverter.GetBytes(ch), 0, Marshal.SizeOf(GetType(Char)))
+            zipStream.Write(BitConverter.GetBytes(ch), 0, UnicodeEncoding.CharSize)
         Next
 
         'Compress file content
@@ -371,7 +371,7 @@ Partial Module mdlOption
 
         Dim sb As New StringBuilder()
         For i As Integer = 0 To filenameLength - 1
-            zipStream.Read(namePostBession, 0, Marshal.SizeOf(GetType(Char)))
+            zipStream.Read(namePostBession, 0, UnicodeEncoding.CharSize)
             Dim ch As Char = BitConverter.ToChar(namePostBession, 0)
             sb.Append(ch)
         Next
